@@ -1,0 +1,154 @@
+Imports WebSupergoo.ABCpdf9
+
+Public Class PDFdev
+
+    ''' <summary>
+    ''' Reads every setting from the shared XLayout properties and returns the finished PDF as
+    ''' bytes.
+    ''' </summary>
+    Public Shared Function PrintPDF(layout As PDFdevConstructors.XLayout) As Byte()
+
+        ' Media box from the origin to the full page size. The rect strings below use ABCpdf
+        ' order: left, bottom, right, top, measured up from the bottom-left corner.
+        Dim margins As String() = {Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight)}
+        ' With the default values this box spans 15 to 200 across and 207 to 287 upward, in
+        ' millimetres.
+        Dim marginsHead As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Left - PDFdevConstructors.XLayout.Header.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
+        Dim marginsFoot As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top - PDFdevConstructors.XLayout.Header.Height)}
+        Dim marginsContent As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
+        ' Rect used for every overflow page that the chain loop adds.
+        Dim marginsNext As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height)}
+
+        Dim s As String = String.Format("{0},{1},{2},{3}", margins)
+        Dim sHead As String = String.Format("{0} {1} {2} {3}", marginsHead)
+        Dim sFoot As String = String.Format("{0} {1} {2} {3}", marginsFoot)
+        Dim sContent As String = String.Format("{0} {1} {2} {3}", marginsContent)
+        Dim sNext As String = String.Format("{0} {1} {2} {3}", marginsNext)
+
+        Dim doc As Doc = New Doc()
+
+        Dim firstPage As Integer = 0
+        Dim blankPage As Integer = 0
+
+        doc.MediaBox.String = s
+        doc.Rect.String = sContent
+
+        ' The returned ID is the chain handle. Later overflow is continued from it.
+        firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Content.Content, True, 0, True)
+
+        ' Each pass adds a page and flows the rest of the HTML onto it. Without this loop only
+        ' the first page of content would appear.
+        While (doc.Chainable(firstPage))
+            doc.Page = doc.AddPage()
+            doc.Rect.String = sNext
+            firstPage = doc.AddImageToChain(firstPage)
+        End While
+
+        ' Pages are flattened only after the whole chain is laid out.
+        Dim numPages = doc.PageCount
+        For i = 1 To numPages
+
+            doc.PageNumber = i
+            doc.Flatten()
+
+        Next
+
+        ' This keeps the count from before duplex padding, so the header, footer and watermark
+        ' loops skip the added blank page.
+        blankPage = doc.PageCount
+        If PDFdevConstructors.XLayout.Content.AddBlankPageForDuplex Then
+            ' An odd count gets one extra page, so the document ends on an even page. For
+            ' example, 3 content pages become 4.
+            If (blankPage Mod 2 = 1) Then
+                doc.Page = doc.AddPage()
+            End If
+        End If
+
+
+        If PDFdevConstructors.XLayout.Header.Show Then
+            doc.Rect.String = sHead
+            If PDFdevConstructors.XLayout.Header.ShowOnEveryPage Then
+
+                For i = 1 To blankPage
+                    doc.PageNumber = i
+                    firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Header.Content, False, 0, True)
+                Next
+
+                For i = 1 To doc.PageCount
+                    doc.PageNumber = i
+                    doc.Flatten()
+                Next
+
+            Else
+
+                ' Without ShowOnEveryPage only page 1 gets the header.
+                doc.PageNumber = 1
+                firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Header.Content, False, 0, True)
+                doc.Flatten()
+
+            End If
+        End If
+
+        If PDFdevConstructors.XLayout.Footer.Show Then
+            If PDFdevConstructors.XLayout.Footer.ShowOnEveryPage Then
+                doc.Rect.String = sFoot
+                For i = 1 To blankPage
+                    doc.PageNumber = i
+                    firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)
+                Next
+                For i = 1 To doc.PageCount
+                    doc.PageNumber = i
+                    doc.Flatten()
+                Next
+            Else
+                doc.PageNumber = 1
+                firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)
+                doc.Flatten()
+            End If
+        End If
+
+        If PDFdevConstructors.XLayout.Watermark.Show Then
+            ' Red in RGB, at alpha 128 of 255, which is about half opacity.
+            doc.Color.String = "210 0 0"
+            doc.Color.Alpha = 128
+            doc.TextStyle.Justification = 0.5
+            doc.TextStyle.Bold = True
+            doc.TextStyle.Size = 52
+            doc.Font = doc.AddFont("Verdana")
+            doc.Rect.String = s
+            ' The rotation and move act on the full-page rect set just above, so the order of
+            ' these lines matters.
+            doc.Transform.Rotate(-30, 0, 0)
+            doc.Rect.Move(-200, -280)
+            For i = 1 To blankPage
+                doc.PageNumber = i
+                doc.AddText(PDFdevConstructors.XLayout.Watermark.Content)
+            Next
+        End If
+
+        Return doc.GetData
+
+    End Function
+
+
+    ''' <summary>
+    ''' Appends the documents in list order. Every item must be a Byte array, or the For Each
+    ''' cast throws.
+    ''' </summary>
+    Public Shared Function CollectivePDFs(pdfs As ArrayList) As Byte()
+
+        Dim superdoc As Doc = New Doc()
+
+        For Each pdf As Byte() In pdfs
+
+            Dim newdoc As Doc = New Doc()
+            newdoc.Read(pdf)
+            superdoc.Append(newdoc)
+
+        Next
+
+        Return superdoc.GetData
+
+    End Function
+
+End Class
