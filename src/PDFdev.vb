@@ -11,13 +11,13 @@ Public Class PDFdev
         ' Media box from the origin to the full page size. The rect strings below use ABCpdf
         ' order: left, bottom, right, top, measured up from the bottom-left corner.
         Dim margins As String() = {Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight)}
-        ' With the default values this box spans 15 to 200 across and 207 to 287 upward, in
+        ' With the default values this box spans 15 to 200 across and 212 to 287 upward, in
         ' millimetres.
-        Dim marginsHead As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Left - PDFdevConstructors.XLayout.Header.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
-        Dim marginsFoot As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top - PDFdevConstructors.XLayout.Header.Height)}
-        Dim marginsContent As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
+        Dim marginsHead As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top - PDFdevConstructors.XLayout.Header.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
+        Dim marginsContent As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top - PDFdevConstructors.XLayout.Header.Height)}
         ' Rect used for every overflow page that the chain loop adds.
-        Dim marginsNext As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height)}
+        Dim marginsNext As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
+        Dim marginsFoot As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height)}
 
         Dim s As String = String.Format("{0},{1},{2},{3}", margins)
         Dim sHead As String = String.Format("{0} {1} {2} {3}", marginsHead)
@@ -90,8 +90,8 @@ Public Class PDFdev
         End If
 
         If PDFdevConstructors.XLayout.Footer.Show Then
+            doc.Rect.String = sFoot
             If PDFdevConstructors.XLayout.Footer.ShowOnEveryPage Then
-                doc.Rect.String = sFoot
                 For i = 1 To blankPage
                     doc.PageNumber = i
                     firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)

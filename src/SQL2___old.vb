@@ -13,9 +13,9 @@ Public Class SQL2___old
     Structure STRUCT_DB_Connection
         Dim Index As Integer
         Dim ServerID As String
-        Dim DBType As SQL2.dbTypes
+        Dim DBType As SQL2_unique_connection_at_application_level.dbTypes
         Dim Connection As UniConnection
-        Sub New(_index As Integer, _serverId As String, _dbType As SQL2.dbTypes, _connectionString As String)
+        Sub New(_index As Integer, _serverId As String, _dbType As SQL2_unique_connection_at_application_level.dbTypes, _connectionString As String)
             Index = _index
             ServerID = _serverId
             DBType = _dbType
@@ -163,7 +163,7 @@ Public Class SQL2___old
     End Function
 
     Public Shared Function GetDbType() As dbTypes
-        Dim dbType As SQL2.dbTypes = SQL2.dbTypes.NotSet
+        Dim dbType As SQL2_unique_connection_at_application_level.dbTypes = SQL2_unique_connection_at_application_level.dbTypes.NotSet
         Dim app As HttpApplicationState = HttpContext.Current.Application
         Dim sessionIndex As Integer = 0
         Try
@@ -374,12 +374,12 @@ Public Class SQL2___old
         Try
             Dim sqlFields As New ArrayList
             Dim _GUID As String = Common.NewGUID(32)
-            sqlFields.Add(New SQL2.FieldValue("GUID", _GUID))
-            sqlFields.Add(New SQL2.FieldValue("agentGUID", agentGUID))
-            sqlFields.Add(New SQL2.FieldValue("callerFunction", caller))
-            sqlFields.Add(New SQL2.FieldValue("dbTable", dbTable))
-            sqlFields.Add(New SQL2.FieldValue("sqlQuery", sqlQuery))
-            Return SQL2.SaveRow(_dbLogsTableName, sqlFields, "GUID", _GUID, False)
+            sqlFields.Add(New SQL2_unique_connection_at_application_level.FieldValue("GUID", _GUID))
+            sqlFields.Add(New SQL2_unique_connection_at_application_level.FieldValue("agentGUID", agentGUID))
+            sqlFields.Add(New SQL2_unique_connection_at_application_level.FieldValue("callerFunction", caller))
+            sqlFields.Add(New SQL2_unique_connection_at_application_level.FieldValue("dbTable", dbTable))
+            sqlFields.Add(New SQL2_unique_connection_at_application_level.FieldValue("sqlQuery", sqlQuery))
+            Return SQL2_unique_connection_at_application_level.SaveRow(_dbLogsTableName, sqlFields, "GUID", _GUID, False)
         Catch ex As Exception
 
         End Try
@@ -611,7 +611,7 @@ Public Class SQL2___old
                     Dim columnName As String = FV.ColumnName
                     Dim columnType As Type = DT.Columns(columnName).DataType
                     Dim value = FV.Value
-                    If FV.ColumnName.ToLower.IndexOf("timetamp") > -1 Then value = Now
+                    If FV.ColumnName.ToLower.IndexOf("timestamp") > -1 Then value = Now
                     If TypeOf value Is Date And columnType Is GetType(Double) Then value = Converts.DateToJulian(value)
                     value = Common.NotNullValue(value, columnType)
                     Row(columnName) = value
@@ -870,7 +870,7 @@ Public Class SQL2___old
                     Case FieldTypes.mediumblob
                         result = "MEDIUMBLOB"
                     Case FieldTypes.largeblob
-                        result = "LARGEBLOB"
+                        result = "LONGBLOB"
                 End Select
 
                 Return result

@@ -772,7 +772,7 @@ Public Class SQL2_unique_connection_at_application_level
                     query.Append(SetField(f))
                     If f.isPrimaryKey Then primayKey_columns.Add(f.fieldName)
                 Next
-                If primayKey_columns.Count > 1 Then
+                If primayKey_columns.Count > 0 Then
                     query.AppendFormat(" PRIMARY KEY ({0})", Common.ArrayToString(primayKey_columns, ",", "`", "`"))
                 Else
                     query.Remove(query.Length - 1, 1)

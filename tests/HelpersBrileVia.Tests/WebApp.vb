@@ -1,0 +1,33 @@
+Imports System.Web
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Does what a web app does before it calls the library: a current HttpContext, and the
+''' connection settings in its Application state. The MariaDB settings come from the
+''' environment (dev.sh), with defaults that point at this machine.
+''' </summary>
+Friend Module WebApp
+
+    Friend Function Start() As HttpApplicationState
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New IO.StringWriter()))
+        HttpContext.Current.Application.Clear()
+        Return HttpContext.Current.Application
+    End Function
+
+    Friend Function Setting(name As String, defaultValue As String) As String
+        Return If(Environment.GetEnvironmentVariable(name), defaultValue)
+    End Function
+
+    ''' <summary>The MariaDB connection string, as SQL2_unique_connection_at_application_level builds it.</summary>
+    Friend Function MySqlConnectionString(Optional password As String = Nothing) As String
+        Return SQL2_unique_connection_at_application_level.BuildConnectionString_MYSQL(Setting("HELPERS_DB_HOST", "127.0.0.1"), CInt(Setting("HELPERS_DB_PORT", "3306")),
+            Setting("HELPERS_DB_NAME", "helpers_test"), Setting("HELPERS_DB_USER", "helpers"), If(password, Setting("HELPERS_DB_PASSWORD", "helpers")), 15, True, True)
+    End Function
+
+    ''' <summary>A new SQLite file in a temporary folder.</summary>
+    Friend Function TempSqliteFile() As String
+        Return IO.Path.Combine(IO.Path.GetTempPath(), "helpers_" & Guid.NewGuid().ToString("N") & ".db")
+    End Function
+
+End Module
