@@ -86,4 +86,124 @@ Public Class Sql2Tests
         Assert.Equal(1, SQL2_unique_connection_at_application_level.SELECT_COUNT_FROM_TABLE("d3_items", ""))
     End Sub
 
+    <Fact>
+    Public Sub D3_AnUpdateSetsChangeddateAndRobotimestampAndKeepsCreateddate()
+        NewTable("d3_dates")
+        SQL2_unique_connection_at_application_level.SaveRow("d3_dates", Values("GUID", "g1", "name", "a"), "GUID", "g1", False)
+        SQL2_unique_connection_at_application_level.ExecuteCommand("UPDATE d3_dates SET createddate='2000-01-01', changeddate='2000-01-01', robotimestamp='2000-01-01'")
+        SQL2_unique_connection_at_application_level.SaveRow("d3_dates", Values("name", "b"), "GUID", "g1", False)
+        Dim row = SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d3_dates", "g1")
+        Assert.Equal(#1/1/2000#, row("createddate"))
+        Assert.Equal(Now.Year, CDate(row("changeddate")).Year)
+        Assert.Equal(Now.Year, CDate(row("robotimestamp")).Year)
+    End Sub
+
+    <Fact>
+    Public Sub D3_ATakenGuidGetsANewOneAndForceInsertAddsARow()
+        NewTable("d3_force")
+        Dim first As New List(Of SQL2_unique_connection_at_application_level.FieldValue) From {New SQL2_unique_connection_at_application_level.FieldValue("GUID", "taken"), New SQL2_unique_connection_at_application_level.FieldValue("name", "a")}
+        SQL2_unique_connection_at_application_level.SaveRow("d3_force", first, "GUID", "taken", False)
+        Assert.True(SQL2_unique_connection_at_application_level.SaveRow("d3_force", first, "GUID", "taken", True))
+        Dim guids As ArrayList = SQL2_unique_connection_at_application_level.GetArrayList("SELECT GUID FROM d3_force ORDER BY GUID='taken' DESC")
+        Assert.Equal(2, guids.Count)
+        Assert.Equal("taken", guids(0))
+        Assert.Equal(32, CStr(guids(1)).Length)
+    End Sub
+
+    Public Class Item
+        Public Property GUID As String
+        Public Property name As String
+        Public Property amount As Integer
+    End Class
+
+    <Fact>
+    Public Sub D3_SaveRowOfAnObjectsProperties()
+        NewTable("d3_object")
+        Assert.True(SQL2_unique_connection_at_application_level.SaveRow(Of Item)("d3_object", New Item With {.GUID = "", .name = "thing", .amount = 7}, "GUID", "", False))
+        Dim row = SQL2_unique_connection_at_application_level.GetDataRow("SELECT * FROM d3_object")
+        Assert.Equal("thing", row("name"))
+        Assert.Equal(7UI, row("amount"))
+        Assert.Equal(32, CStr(row("GUID")).Length)
+    End Sub
+
+    Private Shared Function Record(guid As String, name As String) As List(Of SQL2_unique_connection_at_application_level.FieldValue)
+        Return New List(Of SQL2_unique_connection_at_application_level.FieldValue) From {New SQL2_unique_connection_at_application_level.FieldValue("GUID", guid), New SQL2_unique_connection_at_application_level.FieldValue("name", name)}
+    End Function
+
+    <Fact>
+    Public Sub D4_SaveMultiRowsInsertsAndUpdateMultiRowsUpdatesOrInserts()
+        NewTable("d4_items")
+        Dim count As Integer
+        Assert.True(SQL2_unique_connection_at_application_level.SaveMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("a", "one"), Record("b", "two")}, "GUID", GetType(String), count))
+        Assert.Equal(2, count)
+        Assert.True(SQL2_unique_connection_at_application_level.UpdateMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("b", "TWO"), Record("c", "three")}, "GUID", GetType(String), count))
+        Assert.Equal(2, count)
+        Assert.Equal(New ArrayList From {"a:one", "b:TWO", "c:three"}, SQL2_unique_connection_at_application_level.GetArrayList("SELECT CONCAT(GUID, ':', name) FROM d4_items ORDER BY GUID"))
+    End Sub
+
+    Private Shared Sub ThreeRows(table As String)
+        NewTable(table, New TableField("note", FieldType.text, "", inAllowNull:=True))
+        SQL2_unique_connection_at_application_level.ExecuteCommand(String.Format("INSERT INTO {0} (GUID, name, amount, price, note) VALUES ('a', 'first', 1, NULL, NULL), ('b', 'O''Brien', 2, 2.5, 'x'), ('c', 'third', 3, 3.5, 'y')", table))
+    End Sub
+
+    Private Shared Function Names(dt As DataTable) As String
+        Return String.Join(",", dt.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("name"))))
+    End Function
+
+    <Fact>
+    Public Sub D5_EverySelectOverloadWithItsConditionOrderAndLimit()
+        ThreeRows("d5_items")
+        Dim after1 As New ArrayList From {"amount>1"}
+        Assert.Equal("O'Brien,third", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "amount>1", "")))
+        Assert.Equal("first", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "", "1")))
+        Assert.Equal("O'Brien,third", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "", "1,2")))
+        Assert.Equal("O'Brien", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", New ArrayList From {"amount>1", "amount<3"}, "")))
+        Assert.Equal("third,O'Brien", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "name", "amount", SQL2_unique_connection_at_application_level.OrderBY.DESC, "", 2)))
+        Assert.Equal("O'Brien", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "name", "amount", SQL2_unique_connection_at_application_level.OrderBY.ASC, after1, 1)))
+        Assert.Equal("O'Brien,third", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "name", "amount", SQL2_unique_connection_at_application_level.OrderBY.ASC, "", 1, 2)))
+        Assert.Equal("third", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "name", "amount", SQL2_unique_connection_at_application_level.OrderBY.ASC, after1, 1, 1)))
+        Assert.Equal(0, SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE_LIMIT_0("d5_items").Rows.Count)
+        Assert.True(SQL2_unique_connection_at_application_level.SELECT_EMPTY_ROW_FROM_TABLE("d5_items").Table.Columns.Contains("note"))
+        Assert.Equal("third", SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d5_items", "amount=3", True)("name"))
+        Assert.Equal("c", SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d5_items", "third", "name", "amount=3")("GUID"))
+        Assert.Equal(2, SQL2_unique_connection_at_application_level.SELECT_COUNT_FROM_TABLE("d5_items", "amount>1"))
+        Assert.Equal(3.5, SQL2_unique_connection_at_application_level.SELECT_SCALAR_FROM_TABLE("d5_items", "price", "GUID='c'", GetType(Double)))
+        Assert.Equal(6L, SQL2_unique_connection_at_application_level.SELECT_SCALAR_FROM_TABLE("SELECT SUM(amount) FROM d5_items", GetType(Long)))
+        Assert.Equal(3, SQL2_unique_connection_at_application_level.GetDataTable("SELECT * FROM d5_items").Rows.Count)
+        Assert.Equal("a", SQL2_unique_connection_at_application_level.GetScalar("SELECT GUID FROM d5_items ORDER BY GUID"))
+    End Sub
+
+    <Fact>
+    Public Sub D5_NullsComeBackAsEmptyValues()
+        ThreeRows("d5_nulls")
+        Dim row = SQL2_unique_connection_at_application_level.GetDataRow("SELECT * FROM d5_nulls WHERE GUID='a'")
+        Assert.Equal(0.0, row("price"))
+        Assert.Equal("", row("note"))
+        Assert.Equal("", SQL2_unique_connection_at_application_level.SELECT_SCALAR_FROM_TABLE("d5_nulls", "note", "GUID='a'", GetType(String)))
+        Assert.Equal(#12/31/1899#, SQL2_unique_connection_at_application_level.SELECT_SCALAR_FROM_TABLE("d5_nulls", "NULL", "", GetType(Date)))
+    End Sub
+
+    <Fact>
+    Public Sub D5_D6_AValueWithAQuoteGoesThroughAParameter()
+        ThreeRows("d5_quote")
+        Assert.Equal("b", SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d5_quote", "O'Brien", "name")("GUID"))
+        Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d5_quote", "O'Brien", "name"))
+        Assert.Equal(2, SQL2_unique_connection_at_application_level.SELECT_COUNT_FROM_TABLE("d5_quote", ""))
+    End Sub
+
+    <Fact>
+    Public Sub D6_DeleteClearAndDrop()
+        ThreeRows("d6_items")
+        Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d6_items", "a"))
+        Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d6_items", New ArrayList From {"b"}))
+        Assert.False(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d6_items", New ArrayList))
+        Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d6_items", New Text.StringBuilder("amount=3")))
+        Assert.Equal(0, SQL2_unique_connection_at_application_level.SELECT_COUNT_FROM_TABLE("d6_items", ""))
+        Assert.True(SQL2_unique_connection_at_application_level.ExecuteCommand("INSERT INTO d6_items (GUID, name) VALUES ('z', 'z')"))
+        SQL2_unique_connection_at_application_level.CLEAR_TABLE("d6_items")
+        Assert.Equal(0, SQL2_unique_connection_at_application_level.SELECT_COUNT_FROM_TABLE("d6_items", ""))
+        SQL2_unique_connection_at_application_level.DROP_TABLE("d6_items")
+        Assert.Equal(0, SQL2_unique_connection_at_application_level.GetArrayList("SHOW TABLES LIKE 'd6_items'").Count)
+    End Sub
+
 End Class
