@@ -95,10 +95,10 @@ Namespace WebSupergoo.ABCpdf9
         ''' <summary>The id of the current page, which is its page number here.</summary>
         Public Property Page As Integer
             Get
-                Return pCurrent + 1
+                Return PageNumber
             End Get
             Set(value As Integer)
-                pCurrent = value - 1
+                PageNumber = value
             End Set
         End Property
 

@@ -22,11 +22,7 @@ Public Class Sql2OldTests
     End Function
 
     Private Shared Function Values(ParamArray pairs() As Object) As ArrayList
-        Dim list As New ArrayList
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            list.Add(New SQL2___old.FieldValue(CStr(pairs(i)), pairs(i + 1)))
-        Next
-        Return list
+        Return WebApp.FieldValues(Function(name, value) New SQL2___old.FieldValue(name, value), pairs)
     End Function
 
     Private Shared Function Describe(connections As ArrayList) As String()

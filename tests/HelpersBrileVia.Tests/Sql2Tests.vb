@@ -23,11 +23,7 @@ Public Class Sql2Tests
     End Sub
 
     Private Shared Function Values(ParamArray pairs() As Object) As ArrayList
-        Dim list As New ArrayList
-        For i As Integer = 0 To pairs.Length - 1 Step 2
-            list.Add(New SQL2_unique_connection_at_application_level.FieldValue(CStr(pairs(i)), pairs(i + 1)))
-        Next
-        Return list
+        Return WebApp.FieldValues(Function(name, value) New SQL2_unique_connection_at_application_level.FieldValue(name, value), pairs)
     End Function
 
     <Fact>

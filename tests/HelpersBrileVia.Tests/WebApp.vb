@@ -25,6 +25,15 @@ Friend Module WebApp
             Setting("HELPERS_DB_NAME", "helpers_test"), Setting("HELPERS_DB_USER", "helpers"), If(password, Setting("HELPERS_DB_PASSWORD", "helpers")), 15, True, True)
     End Function
 
+    ''' <summary>An ArrayList of field values, each made from a name, value pair.</summary>
+    Friend Function FieldValues(make As Func(Of String, Object, Object), pairs() As Object) As ArrayList
+        Dim list As New ArrayList
+        For i As Integer = 0 To pairs.Length - 1 Step 2
+            list.Add(make(CStr(pairs(i)), pairs(i + 1)))
+        Next
+        Return list
+    End Function
+
     ''' <summary>A new SQLite file in a temporary folder.</summary>
     Friend Function TempSqliteFile() As String
         Return IO.Path.Combine(IO.Path.GetTempPath(), "helpers_" & Guid.NewGuid().ToString("N") & ".db")
