@@ -75,17 +75,17 @@ Namespace Devart.Data.Universal
     Public Class UniCommand
         Implements IDisposable
         Friend ReadOnly Inner As DbCommand
-        Private ReadOnly pConnection As UniConnection
+        Friend ReadOnly Connection As UniConnection
 
         Public Sub New(commandText As String, connection As UniConnection)
-            pConnection = connection
+            Me.Connection = connection
             If connection IsNot Nothing AndAlso connection.Inner IsNot Nothing Then Inner = connection.Inner.CreateCommand()
             Me.CommandText = commandText
         End Sub
 
         Friend Sub New(inner As DbCommand, connection As UniConnection)
             Me.Inner = inner
-            pConnection = connection
+            Me.Connection = connection
         End Sub
 
         ''' <summary>Parameters are written as :name; MySQL gets its own @name.</summary>
@@ -95,18 +95,12 @@ Namespace Devart.Data.Universal
             End Get
             Set(value As String)
                 If Inner Is Nothing Then Return
-                If pConnection.Marker <> ":" Then value = Regex.Replace(value, "('[^']*'|`[^`]*`|""[^""]*"")|(?<![\w:]):(?=[A-Za-z_])", Function(m) If(m.Groups(1).Success, m.Value, pConnection.Marker))
+                If Connection.Marker <> ":" Then value = Regex.Replace(value, "('[^']*'|`[^`]*`|""[^""]*"")|(?<![\w:]):(?=[A-Za-z_])", Function(m) If(m.Groups(1).Success, m.Value, Connection.Marker))
                 Inner.CommandText = value
             End Set
         End Property
 
         Public ReadOnly Property Parameters As New UniParameterCollection(Me)
-
-        Friend ReadOnly Property Connection As UniConnection
-            Get
-                Return pConnection
-            End Get
-        End Property
 
         Public Function ExecuteScalar() As Object
             Return Inner.ExecuteScalar()
@@ -244,8 +238,6 @@ Namespace Devart.Data.Universal
             pAdapter = adapter
             pInner = adapter.Connection.Factory.CreateCommandBuilder()
             pInner.DataAdapter = adapter.Inner
-            ' Rows are found again by their key alone, as a key column is what the callers update by.
-            pInner.ConflictOption = ConflictOption.OverwriteChanges
         End Sub
 
         ''' <summary>False: an UPDATE sets only the columns whose value changed.</summary>
