@@ -207,10 +207,15 @@ Namespace WebSupergoo.ABCpdf9
             Return Net.WebUtility.HtmlDecode(s).Replace(ChrW(160), " "c)
         End Function
 
+        ''' <summary>An average Helvetica letter's width at that size.</summary>
+        Private Shared Function LetterWidth(size As Double, bold As Boolean) As Double
+            Return size * If(bold, 0.62, 0.56)
+        End Function
+
         ''' <summary>Lines that fit across the Rect, at an average Helvetica letter width.</summary>
         Private Function Wrap(text As String, size As Double, bold As Boolean) As List(Of String)
             Dim lines As New List(Of String)
-            Dim maxChars As Integer = Math.Max(1, CInt(Math.Floor((Rect.Right - Rect.Left) / (size * If(bold, 0.62, 0.56)))))
+            Dim maxChars As Integer = Math.Max(1, CInt(Math.Floor((Rect.Right - Rect.Left) / LetterWidth(size, bold))))
             For Each paragraph As String In text.Split(ControlChars.Lf)
                 Dim line As String = ""
                 For Each word As String In paragraph.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
@@ -229,7 +234,7 @@ Namespace WebSupergoo.ABCpdf9
             Dim drawn As Integer = 0
             While lines.Count > 0 AndAlso (drawn = 0 OrElse y >= Rect.Bottom)
                 Dim line As String = lines.Dequeue()
-                Dim free As Double = Math.Max(0, Rect.Right - Rect.Left - line.Length * size * If(bold, 0.62, 0.56))
+                Dim free As Double = Math.Max(0, Rect.Right - Rect.Left - line.Length * LetterWidth(size, bold))
                 pPages(pCurrent).Items.Add(New DrawnText With {.Text = line, .X = Rect.Left + free * justification, .Y = y, .Size = size, .Bold = bold,
                     .Red = red, .Green = green, .Blue = blue, .Angle = Transform.Angle, .OriginX = Transform.X, .OriginY = Transform.Y})
                 y -= size * 1.2 : drawn += 1

@@ -129,7 +129,7 @@ Namespace Devart.Data.Universal
         Public Sub AddWithValue(parameterName As String, value As Object)
             If pCommand.Inner Is Nothing Then Return
             Dim p As DbParameter = pCommand.Inner.CreateParameter()
-            p.ParameterName = pCommand.Connection.Marker & parameterName.TrimStart(":"c, "@"c)
+            p.ParameterName = pCommand.Connection.Marker & parameterName
             p.Value = If(value, DBNull.Value)
             pCommand.Inner.Parameters.Add(p)
         End Sub
