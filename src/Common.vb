@@ -4,7 +4,8 @@ Public Class Common
 
     ''' <summary>
     ''' The value as the given type; where it is Nothing or DBNull, the type's empty value: "" for
-    ''' String, 1899-12-31 for Date, the default (0, False) for other value types.
+    ''' String, 1899-12-31 for Date, the default (0, False) for other value types. A Date as Double is
+    ''' its Julian day number, as SQLite keeps dates.
     ''' </summary>
     Public Shared Function NotNullValue(value As Object, type As Type) As Object
         If value Is Nothing OrElse IsDBNull(value) Then
@@ -13,6 +14,7 @@ Public Class Common
             If type.IsValueType Then Return Activator.CreateInstance(type)
             Return Nothing
         End If
+        If TypeOf value Is Date AndAlso type Is GetType(Double) Then Return Converts.DateToJulian(value)
         If type.IsInstanceOfType(value) OrElse Not TypeOf value Is IConvertible Then Return value
         Return Convert.ChangeType(value, type, CultureInfo.InvariantCulture)
     End Function

@@ -118,9 +118,9 @@ Public Class SQL2___old
         Dim dbConnections As New ArrayList
         For Each node As XmlNode In nodeList
             Dim dbConnectionIndex As Integer = node.SelectSingleNode("index").InnerXml
-            Dim dbServerId As String = node.SelectSingleNode("id").InnerXml
+            Dim dbServerId As String = node.SelectSingleNode("id").InnerText
             Dim dbConnectionType As Integer = node.SelectSingleNode("type").InnerXml
-            Dim dbConnectionString As String = node.SelectSingleNode("connection_string").InnerXml
+            Dim dbConnectionString As String = node.SelectSingleNode("connection_string").InnerText
             dbConnections.Add(New STRUCT_DB_Connection(dbConnectionIndex, dbServerId, dbConnectionType, dbConnectionString))
         Next
         Return dbConnections

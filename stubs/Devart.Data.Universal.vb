@@ -216,8 +216,16 @@ Namespace Devart.Data.Universal
             Return Inner.Fill(dataTable)
         End Function
 
+        ''' <summary>An auto-increment key whose type the DataTable can't number (an unsigned one) comes as a numbered Int64.</summary>
         Public Function FillSchema(dataTable As DataTable, schemaType As SchemaType) As DataTable
-            Return Inner.FillSchema(dataTable, schemaType)
+            Dim result As DataTable = Inner.FillSchema(dataTable, schemaType)
+            Using reader As DbDataReader = pSelectCommand.Inner.ExecuteReader(CommandBehavior.SchemaOnly Or CommandBehavior.KeyInfo)
+                For Each row As DataRow In reader.GetSchemaTable().Rows
+                    Dim column As DataColumn = result.Columns(CStr(row("ColumnName")))
+                    If True.Equals(row("IsAutoIncrement")) AndAlso Not column.AutoIncrement Then column.DataType = GetType(Long) : column.AutoIncrement = True
+                Next
+            End Using
+            Return result
         End Function
 
         Public Function Update(dataTable As DataTable) As Integer

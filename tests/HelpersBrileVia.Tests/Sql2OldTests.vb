@@ -33,7 +33,8 @@ Public Class Sql2OldTests
     Public Sub O1_ConnectionsSavedToXmlAndReadBackAndTheSessionIndexChoosesOne()
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
         Dim saved As New ArrayList From {MySqlConnection(), SqliteConnection(1),
-            New SQL2___old.STRUCT_DB_Connection(2, "office", SQL2_unique_connection_at_application_level.dbTypes.OleDB, SQL2___old.BuildConnectionString_OLEDB("office.mdb"))}
+            New SQL2___old.STRUCT_DB_Connection(2, "office", SQL2_unique_connection_at_application_level.dbTypes.OleDB, SQL2___old.BuildConnectionString_OLEDB("office.mdb")),
+            New SQL2___old.STRUCT_DB_Connection(3, "R&D", SQL2_unique_connection_at_application_level.dbTypes.MySQL, SQL2___old.BuildConnectionString_MYSQL("127.0.0.1", 3306, "lab", "lab", "p&ss", 15))}
         Assert.True(SQL2___old.SaveDbConnections(file, "config", saved))
         Dim read As ArrayList = SQL2___old.ReadDbConnections(file, "config")
         Assert.Equal(Describe(saved), Describe(read))

@@ -55,13 +55,17 @@ Public Class Sql2Tests
         Assert.Equal(New ArrayList From {"GUID", "name"}, GetPrimaryKeys("d2_items"))
     End Sub
 
-    <Fact>
-    Public Sub D2_OneAutoIncrementKeyField()
+    Private Shared Sub NewAutoIncrementTable(name As String)
         WebApp.Start()(SQL2_unique_connection_at_application_level.ApplicationVariables.ConnectionString) = WebApp.MySqlConnectionString()
-        SQL2_unique_connection_at_application_level.ExecuteCommand("DROP TABLE IF EXISTS d2_auto")
-        SQL2_unique_connection_at_application_level.CheckDBTable("d2_auto", New ArrayList From {
+        SQL2_unique_connection_at_application_level.ExecuteCommand("DROP TABLE IF EXISTS " & name)
+        SQL2_unique_connection_at_application_level.CheckDBTable(name, New ArrayList From {
             New TableField("id", FieldType.int_10_unsigned, "", inIsPrimaryKey:=True, inIsAutoIncrement:=True),
             New TableField("name", FieldType.varchar_45, "")})
+    End Sub
+
+    <Fact>
+    Public Sub D2_OneAutoIncrementKeyField()
+        NewAutoIncrementTable("d2_auto")
         Assert.Equal(New ArrayList From {"id"}, GetPrimaryKeys("d2_auto"))
         SQL2_unique_connection_at_application_level.ExecuteCommand("INSERT INTO d2_auto (name) VALUES ('a'), ('b')")
         Assert.Equal(New ArrayList From {1UI, 2UI}, SQL2_unique_connection_at_application_level.GetArrayList("SELECT id FROM d2_auto ORDER BY id"))
@@ -135,6 +139,18 @@ Public Class Sql2Tests
         Assert.True(SQL2_unique_connection_at_application_level.UpdateMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("b", "TWO"), Record("c", "three")}, "GUID", GetType(String), count))
         Assert.Equal(2, count)
         Assert.Equal(New ArrayList From {"a:one", "b:TWO", "c:three"}, SQL2_unique_connection_at_application_level.GetArrayList("SELECT CONCAT(GUID, ':', name) FROM d4_items ORDER BY GUID"))
+    End Sub
+
+    <Fact>
+    Public Sub D4_SaveMultiRowsNumbersAnAutoIncrementKey()
+        NewAutoIncrementTable("d4_auto")
+        Dim records As New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue))
+        For Each name In {"a", "b"}
+            records.Add(New List(Of SQL2_unique_connection_at_application_level.FieldValue) From {New SQL2_unique_connection_at_application_level.FieldValue("name", name)})
+        Next
+        Assert.True(SQL2_unique_connection_at_application_level.SaveMultiRows("d4_auto", records, "id", GetType(Integer)))
+        Assert.Equal(New ArrayList From {"a", "b"}, SQL2_unique_connection_at_application_level.GetArrayList("SELECT name FROM d4_auto ORDER BY name"))
+        Assert.Equal(2L, SQL2_unique_connection_at_application_level.GetScalar("SELECT COUNT(DISTINCT id) FROM d4_auto"))
     End Sub
 
     Private Shared Sub ThreeRows(table As String)
