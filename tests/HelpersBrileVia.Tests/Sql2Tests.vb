@@ -16,10 +16,10 @@ Public Class Sql2Tests
         Return list
     End Function
 
-    Private Shared Sub NewTable(name As String, ParamArray extra() As TableField)
+    Private Shared Sub NewTable(name As String, tableFields As ArrayList)
         WebApp.Start()(SQL2_unique_connection_at_application_level.ApplicationVariables.ConnectionString) = WebApp.MySqlConnectionString()
         SQL2_unique_connection_at_application_level.ExecuteCommand("DROP TABLE IF EXISTS " & name)
-        SQL2_unique_connection_at_application_level.CheckDBTable(name, Fields(extra))
+        SQL2_unique_connection_at_application_level.CheckDBTable(name, tableFields)
     End Sub
 
     Private Shared Function Values(ParamArray pairs() As Object) As ArrayList
@@ -46,7 +46,7 @@ Public Class Sql2Tests
 
     <Fact>
     Public Sub D2_CreatesATableAndAddsMissingColumnsAfterAField()
-        NewTable("d2_items")
+        NewTable("d2_items", Fields())
         Assert.Equal(New ArrayList From {"GUID"}, GetPrimaryKeys("d2_items"))
         SQL2_unique_connection_at_application_level.CheckDBTable("d2_items", Fields(New TableField("note", FieldType.text, "name", inAllowNull:=True)))
         Dim columns = SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE_LIMIT_0("d2_items").Columns
@@ -56,9 +56,7 @@ Public Class Sql2Tests
     End Sub
 
     Private Shared Sub NewAutoIncrementTable(name As String)
-        WebApp.Start()(SQL2_unique_connection_at_application_level.ApplicationVariables.ConnectionString) = WebApp.MySqlConnectionString()
-        SQL2_unique_connection_at_application_level.ExecuteCommand("DROP TABLE IF EXISTS " & name)
-        SQL2_unique_connection_at_application_level.CheckDBTable(name, New ArrayList From {
+        NewTable(name, New ArrayList From {
             New TableField("id", FieldType.int_10_unsigned, "", inIsPrimaryKey:=True, inIsAutoIncrement:=True),
             New TableField("name", FieldType.varchar_45, "")})
     End Sub
@@ -73,7 +71,7 @@ Public Class Sql2Tests
 
     <Fact>
     Public Sub D3_SaveRowInsertsThenUpdatesTheRowOfThatGuid()
-        NewTable("d3_items")
+        NewTable("d3_items", Fields())
         Assert.True(SQL2_unique_connection_at_application_level.SaveRow("d3_items", Values("name", "first", "amount", 5), "GUID", "", False))
         Dim row = SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d3_items", "name='first'", True)
         Dim guid As String = row("GUID")
@@ -88,7 +86,7 @@ Public Class Sql2Tests
 
     <Fact>
     Public Sub D3_AnUpdateSetsChangeddateAndRobotimestampAndKeepsCreateddate()
-        NewTable("d3_dates")
+        NewTable("d3_dates", Fields())
         SQL2_unique_connection_at_application_level.SaveRow("d3_dates", Values("GUID", "g1", "name", "a"), "GUID", "g1", False)
         SQL2_unique_connection_at_application_level.ExecuteCommand("UPDATE d3_dates SET createddate='2000-01-01', changeddate='2000-01-01', robotimestamp='2000-01-01'")
         SQL2_unique_connection_at_application_level.SaveRow("d3_dates", Values("name", "b"), "GUID", "g1", False)
@@ -100,7 +98,7 @@ Public Class Sql2Tests
 
     <Fact>
     Public Sub D3_ATakenGuidGetsANewOneAndForceInsertAddsARow()
-        NewTable("d3_force")
+        NewTable("d3_force", Fields())
         Dim first As New List(Of SQL2_unique_connection_at_application_level.FieldValue) From {New SQL2_unique_connection_at_application_level.FieldValue("GUID", "taken"), New SQL2_unique_connection_at_application_level.FieldValue("name", "a")}
         SQL2_unique_connection_at_application_level.SaveRow("d3_force", first, "GUID", "taken", False)
         Assert.True(SQL2_unique_connection_at_application_level.SaveRow("d3_force", first, "GUID", "taken", True))
@@ -118,7 +116,7 @@ Public Class Sql2Tests
 
     <Fact>
     Public Sub D3_SaveRowOfAnObjectsProperties()
-        NewTable("d3_object")
+        NewTable("d3_object", Fields())
         Assert.True(SQL2_unique_connection_at_application_level.SaveRow(Of Item)("d3_object", New Item With {.GUID = "", .name = "thing", .amount = 7}, "GUID", "", False))
         Dim row = SQL2_unique_connection_at_application_level.GetDataRow("SELECT * FROM d3_object")
         Assert.Equal("thing", row("name"))
@@ -132,7 +130,7 @@ Public Class Sql2Tests
 
     <Fact>
     Public Sub D4_SaveMultiRowsInsertsAndUpdateMultiRowsUpdatesOrInserts()
-        NewTable("d4_items")
+        NewTable("d4_items", Fields())
         Dim count As Integer
         Assert.True(SQL2_unique_connection_at_application_level.SaveMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("a", "one"), Record("b", "two")}, "GUID", GetType(String), count))
         Assert.Equal(2, count)
@@ -154,7 +152,7 @@ Public Class Sql2Tests
     End Sub
 
     Private Shared Sub ThreeRows(table As String)
-        NewTable(table, New TableField("note", FieldType.text, "", inAllowNull:=True))
+        NewTable(table, Fields(New TableField("note", FieldType.text, "", inAllowNull:=True)))
         SQL2_unique_connection_at_application_level.ExecuteCommand(String.Format("INSERT INTO {0} (GUID, name, amount, price, note) VALUES ('a', 'first', 1, NULL, NULL), ('b', 'O''Brien', 2, 2.5, 'x'), ('c', 'third', 3, 3.5, 'y')", table))
     End Sub
 
