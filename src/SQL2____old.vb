@@ -13,6 +13,9 @@ Public Class SQL2____old
 	Public Const appVars_mySqlConnection As String = "AppMySqlConnection"
 	Public Const appVars_SQLiteConnection As String = "AppSQLiteConnection"
 
+	'THE APPLICATION'S CONNECTIONS SERVE EVERY REQUEST: EACH CALL THAT USES ONE TAKES THIS LOCK
+	Private Shared ReadOnly _dbConnectionLock As New Object
+
 	Public Enum dbTypes
 		NotSet = -1
 		MySQL = 0
@@ -99,44 +102,46 @@ Public Class SQL2____old
 
 		Dim APP As HttpApplicationState = HttpContext.Current.Application
 
-		Select Case GetDbType()
-			Case dbTypes.MySQL
-				Dim CN As UniConnection = CType(APP.Item(appVars_mySqlConnection), UniConnection)
-				If CN IsNot Nothing Then
-					Try
-						If CN.State = ConnectionState.Closed Or CN.State = ConnectionState.Broken Then
-							CN.Open()
-							CN.Close()
-						End If
-						output = True
-					Catch
-					End Try
-				End If
-			Case dbTypes.OleDB
-				Dim CN As OleDbConnection = CType(APP.Item(appVars_oleDbConnection), OleDbConnection)
-				If CN IsNot Nothing Then
-					Try
-						If CN.State = ConnectionState.Closed Or CN.State = ConnectionState.Broken Then
-							CN.Open()
-							CN.Close()
-						End If
-						output = True
-					Catch
-					End Try
-				End If
-			Case dbTypes.SQLite
-				Dim CN As UniConnection = CType(APP.Item(appVars_SQLiteConnection), UniConnection)
-				If CN IsNot Nothing Then
-					Try
-						If CN.State = ConnectionState.Closed Or CN.State = ConnectionState.Broken Then
-							CN.Open()
-							CN.Close()
-						End If
-						output = True
-					Catch
-					End Try
-				End If
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case GetDbType()
+				Case dbTypes.MySQL
+					Dim CN As UniConnection = CType(APP.Item(appVars_mySqlConnection), UniConnection)
+					If CN IsNot Nothing Then
+						Try
+							If CN.State = ConnectionState.Closed Or CN.State = ConnectionState.Broken Then
+								CN.Open()
+								CN.Close()
+							End If
+							output = True
+						Catch
+						End Try
+					End If
+				Case dbTypes.OleDB
+					Dim CN As OleDbConnection = CType(APP.Item(appVars_oleDbConnection), OleDbConnection)
+					If CN IsNot Nothing Then
+						Try
+							If CN.State = ConnectionState.Closed Or CN.State = ConnectionState.Broken Then
+								CN.Open()
+								CN.Close()
+							End If
+							output = True
+						Catch
+						End Try
+					End If
+				Case dbTypes.SQLite
+					Dim CN As UniConnection = CType(APP.Item(appVars_SQLiteConnection), UniConnection)
+					If CN IsNot Nothing Then
+						Try
+							If CN.State = ConnectionState.Closed Or CN.State = ConnectionState.Broken Then
+								CN.Open()
+								CN.Close()
+							End If
+							output = True
+						Catch
+						End Try
+					End If
+			End Select
+		End SyncLock
 
 		Return output
 	End Function
@@ -228,14 +233,16 @@ Public Class SQL2____old
 		Dim dataT As DataTable = Nothing
 
 		Dim dbT As dbTypes = GetDbType()
-		Select Case dbT
-			Case dbTypes.MySQL
-				dataT = MySQL.GetDataTable(query)
-			Case dbTypes.OleDB
-				dataT = OleDB.GetDataTable(TranslateQueryForOleDB(query))
-			Case dbTypes.SQLite
-				dataT = SQLite.GetDataTable(TranslateQueryForSQLite(query))
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case dbT
+				Case dbTypes.MySQL
+					dataT = MySQL.GetDataTable(query)
+				Case dbTypes.OleDB
+					dataT = OleDB.GetDataTable(TranslateQueryForOleDB(query))
+				Case dbTypes.SQLite
+					dataT = SQLite.GetDataTable(TranslateQueryForSQLite(query))
+			End Select
+		End SyncLock
 
 		Dim DCs As DataColumnCollection = dataT.Columns
 		Dim TDCs As New ArrayList
@@ -328,14 +335,16 @@ Public Class SQL2____old
 	Public Shared Function GetScalar(ByVal query As String) As Object
 		Dim objReturn As Object = Nothing
 
-		Select Case GetDbType()
-			Case dbTypes.MySQL
-				objReturn = MySQL.GetScalar(query)
-			Case dbTypes.OleDB
-				objReturn = OleDB.GetScalar(TranslateQueryForOleDB(query))
-			Case dbTypes.SQLite
-				objReturn = SQLite.GetScalar(TranslateQueryForSQLite(query))
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case GetDbType()
+				Case dbTypes.MySQL
+					objReturn = MySQL.GetScalar(query)
+				Case dbTypes.OleDB
+					objReturn = OleDB.GetScalar(TranslateQueryForOleDB(query))
+				Case dbTypes.SQLite
+					objReturn = SQLite.GetScalar(TranslateQueryForSQLite(query))
+			End Select
+		End SyncLock
 
 		Return objReturn
 	End Function
@@ -343,14 +352,16 @@ Public Class SQL2____old
 	Public Shared Function GetArrayList(ByVal query As String) As ArrayList
 		Dim arrlist As ArrayList = Nothing
 
-		Select Case GetDbType()
-			Case dbTypes.MySQL
-				arrlist = MySQL.GetArrayList(query)
-			Case dbTypes.OleDB
-				arrlist = OleDB.GetArrayList(TranslateQueryForOleDB(query))
-			Case dbTypes.SQLite
-				arrlist = SQLite.GetArrayList(TranslateQueryForSQLite(query))
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case GetDbType()
+				Case dbTypes.MySQL
+					arrlist = MySQL.GetArrayList(query)
+				Case dbTypes.OleDB
+					arrlist = OleDB.GetArrayList(TranslateQueryForOleDB(query))
+				Case dbTypes.SQLite
+					arrlist = SQLite.GetArrayList(TranslateQueryForSQLite(query))
+			End Select
+		End SyncLock
 
 		Return arrlist
 	End Function
@@ -358,14 +369,16 @@ Public Class SQL2____old
 	Public Shared Function ExecuteCommand(ByVal query As String) As Boolean
 		Dim success As Boolean = False
 
-		Select Case GetDbType()
-			Case dbTypes.MySQL
-				success = MySQL.ExecuteCommand(query)
-			Case dbTypes.OleDB
-				success = OleDB.ExecuteCommand(TranslateQueryForOleDB(query))
-			Case dbTypes.SQLite
-				success = SQLite.ExecuteCommand(TranslateQueryForSQLite(query))
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case GetDbType()
+				Case dbTypes.MySQL
+					success = MySQL.ExecuteCommand(query)
+				Case dbTypes.OleDB
+					success = OleDB.ExecuteCommand(TranslateQueryForOleDB(query))
+				Case dbTypes.SQLite
+					success = SQLite.ExecuteCommand(TranslateQueryForSQLite(query))
+			End Select
+		End SyncLock
 
 		Return success
 	End Function
@@ -374,14 +387,16 @@ Public Class SQL2____old
 		Dim success As Boolean = False
 
 		Dim dbT As dbTypes = GetDbType()
-		Select Case dbT
-			Case dbTypes.MySQL
-				success = MySQL.SaveRow(dbT, tableName, fieldValues, guidField, guidValue, forceInsert)
-			Case dbTypes.OleDB
-				success = OleDB.SaveRow(dbT, tableName, fieldValues, guidField, guidValue, forceInsert)
-			Case dbTypes.SQLite
-				success = SQLite.SaveRow(dbT, tableName, fieldValues, guidField, guidValue, forceInsert)
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case dbT
+				Case dbTypes.MySQL
+					success = MySQL.SaveRow(dbT, tableName, fieldValues, guidField, guidValue, forceInsert)
+				Case dbTypes.OleDB
+					success = OleDB.SaveRow(dbT, tableName, fieldValues, guidField, guidValue, forceInsert)
+				Case dbTypes.SQLite
+					success = SQLite.SaveRow(dbT, tableName, fieldValues, guidField, guidValue, forceInsert)
+			End Select
+		End SyncLock
 
 		Return success
 	End Function
@@ -390,14 +405,16 @@ Public Class SQL2____old
 		Dim success As Boolean = False
 
 		Dim dbT As dbTypes = GetDbType()
-		Select Case dbT
-			Case dbTypes.MySQL
-				success = MySQL.SaveMultiRows(dbT, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
-			Case dbTypes.OleDB
-				success = OleDB.SaveMultiRows(dbT, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
-			Case dbTypes.SQLite
-				success = SQLite.SaveMultiRows(dbT, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case dbT
+				Case dbTypes.MySQL
+					success = MySQL.SaveMultiRows(dbT, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
+				Case dbTypes.OleDB
+					success = OleDB.SaveMultiRows(dbT, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
+				Case dbTypes.SQLite
+					success = SQLite.SaveMultiRows(dbT, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
+			End Select
+		End SyncLock
 
 		Return success
 	End Function
@@ -508,14 +525,16 @@ Public Class SQL2____old
 #Region "CHECK TABLES STRUCTURE IN DATABASE"
 
 	Public Shared Sub CheckDBTable(tableName As String, ByVal tableFields As ArrayList)
-		Select Case GetDbType()
-			Case dbTypes.MySQL
-				MySQL.CheckDB.CheckTable(tableName, tableFields)
-			Case dbTypes.OleDB
-				OleDB.CheckDB.CheckTable(tableName, tableFields)
-			Case dbTypes.SQLite
-				SQLite.CheckDB.CheckTable(tableName, tableFields)
-		End Select
+		SyncLock _dbConnectionLock
+			Select Case GetDbType()
+				Case dbTypes.MySQL
+					MySQL.CheckDB.CheckTable(tableName, tableFields)
+				Case dbTypes.OleDB
+					OleDB.CheckDB.CheckTable(tableName, tableFields)
+				Case dbTypes.SQLite
+					SQLite.CheckDB.CheckTable(tableName, tableFields)
+			End Select
+		End SyncLock
 	End Sub
 
 #End Region

@@ -89,6 +89,9 @@ Public Class SQL2___old
 
     Public Const sessVars_dbConnectionIndex As String = "SessDbConnectionIndex"
 
+    ' The connections in the application state serve every request: each call that uses one takes this lock.
+    Private Shared ReadOnly _dbConnectionLock As New Object
+
 #End Region
 
 #Region "connection strings"
@@ -244,18 +247,20 @@ Public Class SQL2___old
 
     Public Shared Function DbIsAccessible() As Boolean
         Dim result As Boolean = False
-        Dim DbConnection As UniConnection = GetDbConnection(False)
-        If DbConnection IsNot Nothing Then
-            Try
-                If (DbConnection.State = ConnectionState.Closed Or DbConnection.State = ConnectionState.Broken) Then
-                    DbConnection.Open()
-                    DbConnection.Close()
-                End If
-                result = True
-            Catch
+        SyncLock _dbConnectionLock
+            Dim DbConnection As UniConnection = GetDbConnection(False)
+            If DbConnection IsNot Nothing Then
+                Try
+                    If (DbConnection.State = ConnectionState.Closed Or DbConnection.State = ConnectionState.Broken) Then
+                        DbConnection.Open()
+                        DbConnection.Close()
+                    End If
+                    result = True
+                Catch
 
-            End Try
-        End If
+                End Try
+            End If
+        End SyncLock
         Return result
     End Function
 
@@ -392,14 +397,16 @@ Public Class SQL2___old
     Public Shared Function GetDataTable(query As String) As DataTable
         Dim DT As DataTable = Nothing
         Dim dbType As dbTypes = GetDbType()
-        Select Case dbType
-            Case dbTypes.MySQL
-                DT = MySQL.GetDataTable(query)
-            Case dbTypes.OleDB
-                DT = OleDB.GetDataTable(TranslateQueryForOleDB(query))
-            Case dbTypes.SQLite
-                DT = SQLite.GetDataTable(TranslateQueryForSQLite(query))
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case dbType
+                Case dbTypes.MySQL
+                    DT = MySQL.GetDataTable(query)
+                Case dbTypes.OleDB
+                    DT = OleDB.GetDataTable(TranslateQueryForOleDB(query))
+                Case dbTypes.SQLite
+                    DT = SQLite.GetDataTable(TranslateQueryForSQLite(query))
+            End Select
+        End SyncLock
 
         Dim DC As DataColumnCollection = DT.Columns
         Dim TempCols As New ArrayList
@@ -484,42 +491,48 @@ Public Class SQL2___old
     Public Shared Function GetScalar(query As String) As Object
         Dim result As Object = Nothing
         Dim dbType As dbTypes = GetDbType()
-        Select Case dbType
-            Case dbTypes.MySQL
-                result = MySQL.GetScalar(query)
-            Case dbTypes.OleDB
-                result = OleDB.GetScalar(TranslateQueryForOleDB(query))
-            Case dbTypes.SQLite
-                result = SQLite.GetScalar(TranslateQueryForSQLite(query))
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case dbType
+                Case dbTypes.MySQL
+                    result = MySQL.GetScalar(query)
+                Case dbTypes.OleDB
+                    result = OleDB.GetScalar(TranslateQueryForOleDB(query))
+                Case dbTypes.SQLite
+                    result = SQLite.GetScalar(TranslateQueryForSQLite(query))
+            End Select
+        End SyncLock
         Return result
     End Function
 
     Public Shared Function GetArrayList(query As String) As ArrayList
         Dim result As ArrayList = Nothing
         Dim dbType As dbTypes = GetDbType()
-        Select Case dbType
-            Case dbTypes.MySQL
-                result = MySQL.GetArrayList(query)
-            Case dbTypes.OleDB
-                result = OleDB.GetArrayList(TranslateQueryForOleDB(query))
-            Case dbTypes.SQLite
-                result = SQLite.GetArrayList(TranslateQueryForSQLite(query))
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case dbType
+                Case dbTypes.MySQL
+                    result = MySQL.GetArrayList(query)
+                Case dbTypes.OleDB
+                    result = OleDB.GetArrayList(TranslateQueryForOleDB(query))
+                Case dbTypes.SQLite
+                    result = SQLite.GetArrayList(TranslateQueryForSQLite(query))
+            End Select
+        End SyncLock
         Return result
     End Function
 
     Public Shared Function ExecuteCommand(query As String) As Boolean
         Dim result As Boolean = False
         Dim dbType As dbTypes = GetDbType()
-        Select Case dbType
-            Case dbTypes.MySQL
-                result = MySQL.ExecuteCommand(query)
-            Case dbTypes.OleDB
-                result = OleDB.ExecuteCommand(TranslateQueryForOleDB(query))
-            Case dbTypes.SQLite
-                result = SQLite.ExecuteCommand(TranslateQueryForSQLite(query))
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case dbType
+                Case dbTypes.MySQL
+                    result = MySQL.ExecuteCommand(query)
+                Case dbTypes.OleDB
+                    result = OleDB.ExecuteCommand(TranslateQueryForOleDB(query))
+                Case dbTypes.SQLite
+                    result = SQLite.ExecuteCommand(TranslateQueryForSQLite(query))
+            End Select
+        End SyncLock
         Return result
     End Function
 
@@ -530,14 +543,16 @@ Public Class SQL2___old
     Public Shared Function SaveRow(tableName As String, fieldValues As ArrayList, guidField As String, guidValue As Object, forceInsert As Boolean) As Boolean
         Dim result As Boolean = False
         Dim dbType As dbTypes = GetDbType()
-        Select Case dbType
-            Case dbTypes.MySQL
-                result = MySQL.SaveRow(dbType, tableName, fieldValues, guidField, guidValue, forceInsert)
-            Case dbTypes.OleDB
-                result = OleDB.SaveRow(dbType, tableName, fieldValues, guidField, guidValue, forceInsert)
-            Case dbTypes.SQLite
-                result = SQLite.SaveRow(dbType, tableName, fieldValues, guidField, guidValue, forceInsert)
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case dbType
+                Case dbTypes.MySQL
+                    result = MySQL.SaveRow(dbType, tableName, fieldValues, guidField, guidValue, forceInsert)
+                Case dbTypes.OleDB
+                    result = OleDB.SaveRow(dbType, tableName, fieldValues, guidField, guidValue, forceInsert)
+                Case dbTypes.SQLite
+                    result = SQLite.SaveRow(dbType, tableName, fieldValues, guidField, guidValue, forceInsert)
+            End Select
+        End SyncLock
         Return result
     End Function
 
@@ -548,14 +563,16 @@ Public Class SQL2___old
     Public Shared Function SaveMultiRow(tableName As String, insertTableRows As ArrayList, guidField As String, guidFieldType As Type, Optional ByRef countUpdates As Integer = 0) As Boolean
         Dim result As Boolean = False
         Dim dbType As dbTypes = GetDbType()
-        Select Case dbType
-            Case dbTypes.MySQL
-                result = MySQL.SaveMultiRows(dbType, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
-            Case dbTypes.OleDB
-                result = OleDB.SaveMultiRows(dbType, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
-            Case dbTypes.SQLite
-                result = SQLite.SaveMultiRows(dbType, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case dbType
+                Case dbTypes.MySQL
+                    result = MySQL.SaveMultiRows(dbType, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
+                Case dbTypes.OleDB
+                    result = OleDB.SaveMultiRows(dbType, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
+                Case dbTypes.SQLite
+                    result = SQLite.SaveMultiRows(dbType, tableName, insertTableRows, guidField, guidFieldType, countUpdates)
+            End Select
+        End SyncLock
         Return result
     End Function
 
@@ -674,14 +691,16 @@ Public Class SQL2___old
 #Region "DB table structure check"
 
     Public Shared Sub CheckDBTable(tableName As String, tableFields As ArrayList)
-        Select Case GetDbType()
-            Case dbTypes.MySQL
-                MySQL.CheckDB.CheckTable(tableName, tableFields)
-            Case dbTypes.OleDB
-                OleDB.CheckDB.CheckTable(tableName, tableFields)
-            Case dbTypes.SQLite
-                SQLite.CheckDB.CheckTable(tableName, tableFields)
-        End Select
+        SyncLock _dbConnectionLock
+            Select Case GetDbType()
+                Case dbTypes.MySQL
+                    MySQL.CheckDB.CheckTable(tableName, tableFields)
+                Case dbTypes.OleDB
+                    OleDB.CheckDB.CheckTable(tableName, tableFields)
+                Case dbTypes.SQLite
+                    SQLite.CheckDB.CheckTable(tableName, tableFields)
+            End Select
+        End SyncLock
     End Sub
 
 #End Region

@@ -65,22 +65,26 @@ Public Class SQL2_unique_connection_at_application_level
     End Function
 
     ' DB CONNECTION
+    ' The one connection serves every request of the application: each use of it takes this lock.
+    Private Shared ReadOnly pDbConnectionLock As New Object
     Public Shared Function GetDbConnection() As UniConnection
-        Dim app As HttpApplicationState = HttpContext.Current.Application
-        Dim conn As UniConnection = app(ApplicationVariables.DBConnection)
-        If (conn Is Nothing) Then
-            Dim conn_str As String = app(ApplicationVariables.ConnectionString)
-            If conn_str > "" Then
-                conn = New UniConnection(conn_str)
-                app(ApplicationVariables.DBConnection) = conn
+        SyncLock pDbConnectionLock
+            Dim app As HttpApplicationState = HttpContext.Current.Application
+            Dim conn As UniConnection = app(ApplicationVariables.DBConnection)
+            If (conn Is Nothing) Then
+                Dim conn_str As String = app(ApplicationVariables.ConnectionString)
+                If conn_str > "" Then
+                    conn = New UniConnection(conn_str)
+                    app(ApplicationVariables.DBConnection) = conn
+                End If
             End If
-        End If
-        If (Not conn Is Nothing) Then
-            If (conn.State = ConnectionState.Broken Or conn.State = ConnectionState.Closed) Then
-                Try : conn.Open() : Catch ex As Exception : End Try
+            If (Not conn Is Nothing) Then
+                If (conn.State = ConnectionState.Broken Or conn.State = ConnectionState.Closed) Then
+                    Try : conn.Open() : Catch ex As Exception : End Try
+                End If
             End If
-        End If
-        Return conn
+            Return conn
+        End SyncLock
     End Function
     Public Shared Function DbIsAccessible() As Boolean
         Dim isAccessible As Boolean = False
@@ -210,13 +214,15 @@ Public Class SQL2_unique_connection_at_application_level
     End Function
     Private Shared Function GetDataTable(query As String, parameters As List(Of FieldValue)) As DataTable
         Dim dt As New DataTable
-        Dim conn As UniConnection = GetDbConnection()
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            Dim da As New UniDataAdapter(query, conn)
-            AddParameters(da.SelectCommand, parameters)
-            da.Fill(dt)
-            da.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                Dim da As New UniDataAdapter(query, conn)
+                AddParameters(da.SelectCommand, parameters)
+                da.Fill(dt)
+                da.Dispose()
+            End If
+        End SyncLock
         For Each row As DataRow In dt.Rows
             For Each col As DataColumn In dt.Columns
                 row(col.ColumnName) = Common.NotNullValue(row(col.ColumnName), col.DataType)
@@ -234,27 +240,31 @@ Public Class SQL2_unique_connection_at_application_level
     End Function
     Private Shared Function GetScalar(query As String, parameters As List(Of FieldValue)) As Object
         Dim s As Object = Nothing
-        Dim conn As UniConnection = GetDbConnection()
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            Dim cmd As New UniCommand(query, conn)
-            AddParameters(cmd, parameters)
-            s = cmd.ExecuteScalar
-            cmd.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                Dim cmd As New UniCommand(query, conn)
+                AddParameters(cmd, parameters)
+                s = cmd.ExecuteScalar
+                cmd.Dispose()
+            End If
+        End SyncLock
         Return s
     End Function
     Public Shared Function GetArrayList(query As String) As ArrayList
         Dim lst As New ArrayList
-        Dim conn As UniConnection = GetDbConnection()
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            Dim cmd As New UniCommand(query, conn)
-            Dim dr As UniDataReader = cmd.ExecuteReader
-            While dr.Read
-                lst.Add(dr.GetValue(0))
-            End While
-            dr.Close()
-            cmd.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                Dim cmd As New UniCommand(query, conn)
+                Dim dr As UniDataReader = cmd.ExecuteReader
+                While dr.Read
+                    lst.Add(dr.GetValue(0))
+                End While
+                dr.Close()
+                cmd.Dispose()
+            End If
+        End SyncLock
         Return lst
     End Function
     ' EXECUTE Any command
@@ -263,13 +273,15 @@ Public Class SQL2_unique_connection_at_application_level
     End Function
     Private Shared Function ExecuteCommand(query As String, parameters As List(Of FieldValue)) As Boolean
         Dim result As Boolean = False
-        Dim conn As UniConnection = GetDbConnection()
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            Dim cmd As New UniCommand(query, conn)
-            AddParameters(cmd, parameters)
-            result = (cmd.ExecuteNonQuery <> 0)
-            cmd.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                Dim cmd As New UniCommand(query, conn)
+                AddParameters(cmd, parameters)
+                result = (cmd.ExecuteNonQuery <> 0)
+                cmd.Dispose()
+            End If
+        End SyncLock
         Return result
     End Function
     Public Shared Function ExecuteCommand(query As StringBuilder) As Boolean
@@ -280,48 +292,52 @@ Public Class SQL2_unique_connection_at_application_level
         Dim countUpdates As Integer = 0
         Dim guidCondition As String = IIf(TypeOf guidValue Is String, String.Format("{0}=:guidValue", guidField), String.Format("{0}={1}", guidField, guidValue))
         Dim query As String = QUERY_SELECT_FROM_TABLE(tableName, guidCondition)
-        Dim conn As UniConnection = GetDbConnection()
-        Dim da As New UniDataAdapter(query, conn)
-        If TypeOf guidValue Is String Then da.SelectCommand.Parameters.AddWithValue("guidValue", guidValue)
-        Dim dt As New DataTable
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            da.FillSchema(dt, SchemaType.Source)
-            da.Fill(dt)
-            SetRowValues(dt, tableName, forceInsert, fieldValues, guidField, guidValue)
-            Dim dbCmdBuilder As New UniCommandBuilder(da)
-            dbCmdBuilder.SetAllValues = False
-            da.ContinueUpdateOnError = True
-            da.InsertCommand = dbCmdBuilder.GetInsertCommand()
-            da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
-            da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
-            countUpdates = da.Update(dt)
-            dt.AcceptChanges()
-            dbCmdBuilder.Dispose() : da.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            Dim da As New UniDataAdapter(query, conn)
+            If TypeOf guidValue Is String Then da.SelectCommand.Parameters.AddWithValue("guidValue", guidValue)
+            Dim dt As New DataTable
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                da.FillSchema(dt, SchemaType.Source)
+                da.Fill(dt)
+                SetRowValues(dt, tableName, forceInsert, fieldValues, guidField, guidValue)
+                Dim dbCmdBuilder As New UniCommandBuilder(da)
+                dbCmdBuilder.SetAllValues = False
+                da.ContinueUpdateOnError = True
+                da.InsertCommand = dbCmdBuilder.GetInsertCommand()
+                da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
+                da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
+                countUpdates = da.Update(dt)
+                dt.AcceptChanges()
+                dbCmdBuilder.Dispose() : da.Dispose()
+            End If
+        End SyncLock
         Return Not (countUpdates <= 0)
     End Function
     Public Shared Function SaveRow(tableName As String, fieldValues As List(Of FieldValue), guidField As String, guidValue As Object, forceInsert As Boolean) As Boolean
         Dim countUpdates As Integer = 0
         Dim guidCondition As String = IIf(TypeOf guidValue Is String, String.Format("{0}=:guidValue", guidField), String.Format("{0}={1}", guidField, guidValue))
         Dim query As String = QUERY_SELECT_FROM_TABLE(tableName, guidCondition)
-        Dim conn As UniConnection = GetDbConnection()
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            Dim da As New UniDataAdapter(query, conn)
-            If TypeOf guidValue Is String Then da.SelectCommand.Parameters.AddWithValue("guidValue", guidValue)
-            Dim dt As New DataTable
-            da.FillSchema(dt, SchemaType.Source)
-            da.Fill(dt)
-            SetRowValues(dt, tableName, forceInsert, fieldValues, guidField, guidValue)
-            Dim dbCmdBuilder As New UniCommandBuilder(da)
-            dbCmdBuilder.SetAllValues = False
-            da.ContinueUpdateOnError = True
-            da.InsertCommand = dbCmdBuilder.GetInsertCommand()
-            da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
-            da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
-            countUpdates = da.Update(dt)
-            dt.AcceptChanges()
-            dbCmdBuilder.Dispose() : da.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                Dim da As New UniDataAdapter(query, conn)
+                If TypeOf guidValue Is String Then da.SelectCommand.Parameters.AddWithValue("guidValue", guidValue)
+                Dim dt As New DataTable
+                da.FillSchema(dt, SchemaType.Source)
+                da.Fill(dt)
+                SetRowValues(dt, tableName, forceInsert, fieldValues, guidField, guidValue)
+                Dim dbCmdBuilder As New UniCommandBuilder(da)
+                dbCmdBuilder.SetAllValues = False
+                da.ContinueUpdateOnError = True
+                da.InsertCommand = dbCmdBuilder.GetInsertCommand()
+                da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
+                da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
+                countUpdates = da.Update(dt)
+                dt.AcceptChanges()
+                dbCmdBuilder.Dispose() : da.Dispose()
+            End If
+        End SyncLock
         Return Not (countUpdates <= 0)
     End Function
     Public Shared Function SaveRow(Of T)(tableName As String, obj As T, guidField As String, guidValue As Object, forceInsert As Boolean) As Boolean
@@ -333,24 +349,26 @@ Public Class SQL2_unique_connection_at_application_level
         Dim countUpdates As Integer = 0
         Dim guidCondition As String = IIf(TypeOf guidValue Is String, String.Format("{0}=:guidValue", guidField), String.Format("{0}={1}", guidField, guidValue))
         Dim query As String = QUERY_SELECT_FROM_TABLE(tableName, guidCondition)
-        Dim conn As UniConnection = GetDbConnection()
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            Dim da As New UniDataAdapter(query, conn)
-            If TypeOf guidValue Is String Then da.SelectCommand.Parameters.AddWithValue("guidValue", guidValue)
-            Dim dt As New DataTable
-            da.FillSchema(dt, SchemaType.Source)
-            da.Fill(dt)
-            SetRowValues(dt, tableName, forceInsert, fieldValues, guidField, guidValue)
-            Dim dbCmdBuilder As New UniCommandBuilder(da)
-            dbCmdBuilder.SetAllValues = False
-            da.ContinueUpdateOnError = True
-            da.InsertCommand = dbCmdBuilder.GetInsertCommand()
-            da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
-            da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
-            countUpdates = da.Update(dt)
-            dt.AcceptChanges()
-            dbCmdBuilder.Dispose() : da.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                Dim da As New UniDataAdapter(query, conn)
+                If TypeOf guidValue Is String Then da.SelectCommand.Parameters.AddWithValue("guidValue", guidValue)
+                Dim dt As New DataTable
+                da.FillSchema(dt, SchemaType.Source)
+                da.Fill(dt)
+                SetRowValues(dt, tableName, forceInsert, fieldValues, guidField, guidValue)
+                Dim dbCmdBuilder As New UniCommandBuilder(da)
+                dbCmdBuilder.SetAllValues = False
+                da.ContinueUpdateOnError = True
+                da.InsertCommand = dbCmdBuilder.GetInsertCommand()
+                da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
+                da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
+                countUpdates = da.Update(dt)
+                dt.AcceptChanges()
+                dbCmdBuilder.Dispose() : da.Dispose()
+            End If
+        End SyncLock
         Return Not (countUpdates <= 0)
     End Function
     ' INSERT LIST
@@ -358,25 +376,27 @@ Public Class SQL2_unique_connection_at_application_level
         If records.Count = 0 Then Return False
         Dim guidCondition As String = String.Format("{0}={1}", guidField, IIf(guidFieldType Is GetType(Integer), "0", "''"))
         Dim query As String = QUERY_SELECT_FROM_TABLE(tableName, guidCondition)
-        Dim conn As UniConnection = GetDbConnection()
-        Dim da As New UniDataAdapter(query, conn)
-        Dim dt As New DataTable
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            da.FillSchema(dt, SchemaType.Mapped)
-            da.Fill(dt)
-            For Each itemRecord In records
-                SetRowValues(dt, tableName, True, itemRecord, guidField, "")
-            Next
-            Dim dbCmdBuilder As New UniCommandBuilder(da)
-            dbCmdBuilder.SetAllValues = False
-            da.ContinueUpdateOnError = True
-            da.InsertCommand = dbCmdBuilder.GetInsertCommand()
-            da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
-            da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
-            countUpdates = da.Update(dt)
-            dt.AcceptChanges()
-            dbCmdBuilder.Dispose() : da.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            Dim da As New UniDataAdapter(query, conn)
+            Dim dt As New DataTable
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                da.FillSchema(dt, SchemaType.Mapped)
+                da.Fill(dt)
+                For Each itemRecord In records
+                    SetRowValues(dt, tableName, True, itemRecord, guidField, "")
+                Next
+                Dim dbCmdBuilder As New UniCommandBuilder(da)
+                dbCmdBuilder.SetAllValues = False
+                da.ContinueUpdateOnError = True
+                da.InsertCommand = dbCmdBuilder.GetInsertCommand()
+                da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
+                da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
+                countUpdates = da.Update(dt)
+                dt.AcceptChanges()
+                dbCmdBuilder.Dispose() : da.Dispose()
+            End If
+        End SyncLock
         Return (countUpdates > 0)
     End Function
     Public Shared Function UpdateMultiRows(tableName As String, records As List(Of List(Of FieldValue)), guidField As String, guidFieldType As Type, Optional ByRef countUpdates As Integer = 0) As Boolean
@@ -388,27 +408,29 @@ Public Class SQL2_unique_connection_at_application_level
         Dim guid_parameters As New List(Of FieldValue)
         Dim guid_field_values_str As String = ParameterList(item_guidField_values, guid_parameters)
         Dim query As String = QUERY_SELECT_FROM_TABLE(tableName, String.Format("{0} IN ({1})", guidField, guid_field_values_str))
-        Dim conn As UniConnection = GetDbConnection()
-        Dim da As New UniDataAdapter(query, conn)
-        AddParameters(da.SelectCommand, guid_parameters)
-        Dim dt As New DataTable
-        If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
-            da.FillSchema(dt, SchemaType.Mapped)
-            da.Fill(dt)
-            For Each itemRecord In records
-                Dim itemGuidFieldValue As String = itemRecord.Find(Function(x) x.ColumnName = guidField).Value
-                SetRowValues_FOR_MultiUpdate(dt, tableName, itemRecord, guidField, itemGuidFieldValue, guidFieldType)
-            Next
-            Dim dbCmdBuilder As New UniCommandBuilder(da)
-            dbCmdBuilder.SetAllValues = False
-            da.ContinueUpdateOnError = True
-            da.InsertCommand = dbCmdBuilder.GetInsertCommand()
-            da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
-            da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
-            countUpdates = da.Update(dt)
-            dt.AcceptChanges()
-            dbCmdBuilder.Dispose() : da.Dispose()
-        End If
+        SyncLock pDbConnectionLock
+            Dim conn As UniConnection = GetDbConnection()
+            Dim da As New UniDataAdapter(query, conn)
+            AddParameters(da.SelectCommand, guid_parameters)
+            Dim dt As New DataTable
+            If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
+                da.FillSchema(dt, SchemaType.Mapped)
+                da.Fill(dt)
+                For Each itemRecord In records
+                    Dim itemGuidFieldValue As String = itemRecord.Find(Function(x) x.ColumnName = guidField).Value
+                    SetRowValues_FOR_MultiUpdate(dt, tableName, itemRecord, guidField, itemGuidFieldValue, guidFieldType)
+                Next
+                Dim dbCmdBuilder As New UniCommandBuilder(da)
+                dbCmdBuilder.SetAllValues = False
+                da.ContinueUpdateOnError = True
+                da.InsertCommand = dbCmdBuilder.GetInsertCommand()
+                da.UpdateCommand = dbCmdBuilder.GetUpdateCommand()
+                da.DeleteCommand = dbCmdBuilder.GetDeleteCommand()
+                countUpdates = da.Update(dt)
+                dt.AcceptChanges()
+                dbCmdBuilder.Dispose() : da.Dispose()
+            End If
+        End SyncLock
         Return (countUpdates > 0)
     End Function
 

@@ -60,6 +60,12 @@ Public Class Sql2OldTests
     End Sub
 
     <Fact>
+    Public Sub O1_RequestsAtOnceTakeTheConnectionInTurn()
+        Use(MySqlConnection())
+        WebApp.AtOnce(4, Sub() Assert.Equal(1L, SQL2___old.GetScalar("SELECT 1")))
+    End Sub
+
+    <Fact>
     Public Sub O2_CreateADODatabaseMakesTheFileOnce()
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".mdb")
         Dim err As String = ""

@@ -33,6 +33,12 @@ Public Class Sql2OlderTests
         Assert.Equal(2L, SQL2____old.GetScalar("SELECT 2"))
     End Sub
 
+    <Fact>
+    Public Sub Q1_RequestsAtOnceTakeTheConnectionInTurn()
+        UseMySql(True)
+        WebApp.AtOnce(4, Sub() Assert.Equal(1L, SQL2____old.GetScalar("SELECT 1")))
+    End Sub
+
     Private Shared Sub UseSqlite()
         Dim app = WebApp.Start()
         app(SQL2____old.appVars_dbType) = SQL2____old.dbTypes.SQLite

@@ -45,6 +45,15 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
+    Public Sub D1_RequestsAtOnceTakeTheConnectionInTurn()
+        ThreeRows("d1_shared")
+        WebApp.AtOnce(4, Sub()
+                             Assert.Equal(3, SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d1_shared", "", "").Rows.Count)
+                             Assert.Equal(6L, SQL2_unique_connection_at_application_level.GetScalar("SELECT SUM(amount) FROM d1_shared"))
+                         End Sub)
+    End Sub
+
+    <Fact>
     Public Sub D2_CreatesATableAndAddsMissingColumnsAfterAField()
         NewTable("d2_items", Fields())
         Assert.Equal(New ArrayList From {"GUID"}, GetPrimaryKeys("d2_items"))

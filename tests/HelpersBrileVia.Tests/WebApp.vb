@@ -34,6 +34,26 @@ Friend Module WebApp
         Return list
     End Function
 
+    ''' <summary>
+    ''' Runs the work in that many requests at once, each on its own thread with its own
+    ''' HttpContext over the same Application state; throws the first error one of them met.
+    ''' </summary>
+    Friend Sub AtOnce(requests As Integer, work As Action)
+        Dim errors As New Concurrent.ConcurrentQueue(Of Exception)
+        Dim threads = Enumerable.Range(1, requests).Select(Function(i) New Threading.Thread(
+            Sub()
+                HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/", ""), New HttpResponse(New IO.StringWriter()))
+                Try
+                    For n As Integer = 1 To 30 : work() : Next
+                Catch ex As Exception
+                    errors.Enqueue(ex)
+                End Try
+            End Sub)).ToList()
+        threads.ForEach(Sub(t) t.Start())
+        threads.ForEach(Sub(t) t.Join())
+        If Not errors.IsEmpty Then Throw errors.First()
+    End Sub
+
     ''' <summary>A new SQLite file in a temporary folder.</summary>
     Friend Function TempSqliteFile() As String
         Return IO.Path.Combine(IO.Path.GetTempPath(), "helpers_" & Guid.NewGuid().ToString("N") & ".db")
