@@ -81,7 +81,7 @@ Public Class SQL2____old
 			If IsNumeric(qty) Then
 				Dim intQty As Integer = CType(qty, Integer)
 				If intQty = 0 Then intQty = 1
-				query = Replace(mainQuery, "SELECT ", String.Format("SELECT TOP {0} ", intQty))
+				query = Replace(mainQuery, "SELECT ", String.Format("SELECT TOP {0} ", intQty), 1, 1, CompareMethod.Text)
 			End If
 		End If
 		Return query
@@ -251,7 +251,7 @@ Public Class SQL2____old
 		If dbT = dbTypes.SQLite Then
 			For Each DC As DataColumn In DCs
 				If DC.DataType Is GetType(Double) Then
-					If DC.ColumnName.ToLower.IndexOf("timestamp") > -1 Or DC.ColumnName.ToLower.IndexOf("date") > -1 Then
+					If DC.ColumnName.ToLower.IndexOf("timestamp") > -1 Or DC.ColumnName.ToLower.IndexOf("date") > -1 Or DC.ColumnName.ToLower = "create_dt" Or DC.ColumnName.ToLower = "mod_dt" Then
 						TDCs.Add(New TempDataColumn(DC.ColumnName))
 					End If
 				End If
@@ -595,10 +595,13 @@ Public Class SQL2____old
 			If CN.State = ConnectionState.Open Then
 				Dim CMD As New UniCommand(query, CN)
 				Dim DR As UniDataReader = CMD.ExecuteReader
-				Do While DR.Read
-					output.Add(DR.GetValue(0))
-				Loop
-				DR.Close()
+				Try
+					Do While DR.Read
+						output.Add(DR.GetValue(0))
+					Loop
+				Finally
+					DR.Close()
+				End Try
 				CMD.Dispose()
 				If AllowCloseDbConnection() Then CN.Close()
 			End If
@@ -617,7 +620,8 @@ Public Class SQL2____old
 
 			If CN.State = ConnectionState.Open Then
 				Dim CMD As New UniCommand(query, CN)
-				success = CBool(CMD.ExecuteNonQuery)
+				CMD.ExecuteNonQuery()
+				success = True
 				If AllowCloseDbConnection() Then CN.Close()
 				CMD.Dispose()
 			End If
@@ -718,14 +722,15 @@ Public Class SQL2____old
 			Public Shared Sub CheckTable(tableName As String, ByVal tableFields As ArrayList)
 				SetServerMajorVersion()
 
+				Dim dataT As DataTable = Nothing
 				Try
-					Dim dataT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+					dataT = SELECT_FROM_TABLE_LIMIT_0(tableName)
 					For Each tableField As TableField In tableFields
 						If Not dataT.Columns.Contains(tableField.fieldName) Then
 							AddField(tableName, tableField)
 						End If
 					Next
-				Catch ex As Exception
+				Catch ex As Exception When dataT Is Nothing
 					CreateTable(tableName, tableFields)
 				End Try
 			End Sub
@@ -965,10 +970,13 @@ Public Class SQL2____old
 			If CN.State = ConnectionState.Open Then
 				Dim CMD As New OleDbCommand(query, CN)
 				Dim DR As OleDbDataReader = CMD.ExecuteReader
-				Do While DR.Read
-					output.Add(DR.GetValue(0))
-				Loop
-				DR.Close()
+				Try
+					Do While DR.Read
+						output.Add(DR.GetValue(0))
+					Loop
+				Finally
+					DR.Close()
+				End Try
 				CMD.Dispose()
 				If AllowCloseDbConnection() Then CN.Close()
 			End If
@@ -986,7 +994,8 @@ Public Class SQL2____old
 
 			If CN.State = ConnectionState.Open Then
 				Dim CMD As New OleDbCommand(query, CN)
-				success = CBool(CMD.ExecuteNonQuery)
+				CMD.ExecuteNonQuery()
+				success = True
 				If AllowCloseDbConnection() Then CN.Close()
 				CMD.Dispose()
 			End If
@@ -1074,14 +1083,15 @@ Public Class SQL2____old
 		Class CheckDB
 
 			Public Shared Sub CheckTable(tableName As String, ByVal tableFields As ArrayList)
+				Dim dataT As DataTable = Nothing
 				Try
-					Dim dataT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+					dataT = SELECT_FROM_TABLE_LIMIT_0(tableName)
 					For Each tableField As TableField In tableFields
 						If Not dataT.Columns.Contains(tableField.fieldName) Then
 							AlterTable(tableName, tableField)
 						End If
 					Next
-				Catch ex As Exception
+				Catch ex As Exception When dataT Is Nothing
 					CreateTable(tableName, tableFields)
 				End Try
 			End Sub
@@ -1243,7 +1253,7 @@ Public Class SQL2____old
 			If query > "" AndAlso query.IndexOf(" FROM") > -1 Then
 				Dim field As String = Left(query, query.IndexOf(" FROM"))
 				If field > "" Then
-					If (field.ToLower.IndexOf("date") > -1) Or (field.ToLower.IndexOf("timestamp") > -1) Then
+					If (field.ToLower.IndexOf("date") > -1) Or (field.ToLower.IndexOf("timestamp") > -1) Or (field.ToLower.IndexOf("create_dt") > -1) Or (field.ToLower.IndexOf("mod_dt") > -1) Then
 						If objectReturn Is DBNull.Value OrElse objectReturn = 0 Then
 							objectReturn = CType(#12/31/1899#, Date)
 						Else
@@ -1268,10 +1278,13 @@ Public Class SQL2____old
 			If CN.State = ConnectionState.Open Then
 				Dim CMD As New UniCommand(query, CN)
 				Dim DR As UniDataReader = CMD.ExecuteReader
-				Do While DR.Read
-					output.Add(DR.GetValue(0))
-				Loop
-				DR.Close()
+				Try
+					Do While DR.Read
+						output.Add(DR.GetValue(0))
+					Loop
+				Finally
+					DR.Close()
+				End Try
 				CMD.Dispose()
 				If AllowCloseDbConnection() Then CN.Close()
 			End If
@@ -1290,7 +1303,8 @@ Public Class SQL2____old
 
 			If CN.State = ConnectionState.Open Then
 				Dim CMD As New UniCommand(query, CN)
-				success = CBool(CMD.ExecuteNonQuery)
+				CMD.ExecuteNonQuery()
+				success = True
 				If AllowCloseDbConnection() Then CN.Close()
 				CMD.Dispose()
 			End If
@@ -1390,15 +1404,16 @@ Public Class SQL2____old
 		Class CheckDB
 
 			Public Shared Sub CheckTable(tableName As String, ByVal tableFields As ArrayList)
+				Dim dataT As DataTable = Nothing
 				Try
-					Dim dataT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+					dataT = SELECT_FROM_TABLE_LIMIT_0(tableName)
 					For Each tableField As TableField In tableFields
 						If Not dataT.Columns.Contains(tableField.fieldName) Then
 							'ALTER TABLE CAN ONLY ADD NEW COLUMN, THUS NO OTHER POSSIBLE OP ON TABLE
 							AlterTableAddColumn(tableName, tableField)
 						End If
 					Next
-				Catch ex As Exception
+				Catch ex As Exception When dataT Is Nothing
 					CreateTable(tableName, tableFields)
 				End Try
 			End Sub

@@ -177,6 +177,7 @@ Public Class SQL2___old
         For Each cx As STRUCT_DB_Connection In app(appVars_dbConnections)
             If cx.Index = sessionIndex Then dbType = cx.DBType
         Next
+        If dbType = SQL2_unique_connection_at_application_level.dbTypes.NotSet And (CType(app(appVars_dbConnections), ArrayList).Count > 0) Then dbType = CType(CType(app(appVars_dbConnections), ArrayList)(0), STRUCT_DB_Connection).DBType
         Return dbType
     End Function
 
@@ -278,7 +279,7 @@ Public Class SQL2___old
             If IsNumeric(limitinstruction) Then
                 Dim limit As Integer = CInt(limitinstruction)
                 If limit = 0 Then limit = 1
-                query = Replace(selectinstruction, "SELECT ", String.Format("SELECT TOP {0} ", limit))
+                query = Replace(selectinstruction, "SELECT ", String.Format("SELECT TOP {0} ", limit), 1, 1, CompareMethod.Text)
             End If
         End If
         Return query
@@ -414,7 +415,7 @@ Public Class SQL2___old
             For Each Column As DataColumn In DC
                 If Column.DataType Is GetType(Double) Then
                     If Column.ColumnName.ToLower.IndexOf("timestamp") > -1 Or Column.ColumnName.ToLower.IndexOf("date") > -1 Or
-                        Column.ColumnName.ToLower = "lastlogin" Or Column.ColumnName.ToLower = "validuntil" Then TempCols.Add(New TempDataColumn(Column.ColumnName))
+                        Column.ColumnName.ToLower = "lastlogin" Or Column.ColumnName.ToLower = "validuntil" Or Column.ColumnName.ToLower = "create_dt" Or Column.ColumnName.ToLower = "mod_dt" Then TempCols.Add(New TempDataColumn(Column.ColumnName))
                 End If
             Next
 
@@ -744,10 +745,13 @@ Public Class SQL2___old
                 If dbConnection.State = ConnectionState.Open Then
                     Dim UC As New UniCommand(query, dbConnection)
                     Dim UDR As UniDataReader = UC.ExecuteReader
-                    While UDR.Read
-                        result.Add(UDR.GetValue(0))
-                    End While
-                    UDR.Close()
+                    Try
+                        While UDR.Read
+                            result.Add(UDR.GetValue(0))
+                        End While
+                    Finally
+                        UDR.Close()
+                    End Try
                     CloseDbConnection(dbConnection)
                     UC.Dispose()
                 End If
@@ -761,7 +765,8 @@ Public Class SQL2___old
             If dbConnection IsNot Nothing Then
                 If dbConnection.State = ConnectionState.Open Then
                     Dim UC As New UniCommand(query, dbConnection)
-                    result = UC.ExecuteNonQuery()
+                    UC.ExecuteNonQuery()
+                    result = True
                     CloseDbConnection(dbConnection)
                     UC.Dispose()
                 End If
@@ -842,12 +847,13 @@ Public Class SQL2___old
 
             Public Shared Sub CheckTable(tableName As String, tableFields As ArrayList)
                 SetServerMajorVersion()
+                Dim DT As DataTable = Nothing
                 Try
-                    Dim DT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+                    DT = SELECT_FROM_TABLE_LIMIT_0(tableName)
                     For Each tf As TableField In tableFields
                         If Not DT.Columns.Contains(tf.fieldName) Then AddField(tableName, tf)
                     Next
-                Catch ex As Exception
+                Catch ex As Exception When DT Is Nothing
                     CreateTable(tableName, tableFields)
                 End Try
             End Sub
@@ -1056,10 +1062,13 @@ Public Class SQL2___old
             If OleConnection.State = ConnectionState.Open Then
                 Dim OLC As New OleDbCommand(query, OleConnection)
                 Dim OleDR As OleDbDataReader = OLC.ExecuteReader
-                While OleDR.Read
-                    result.Add(OleDR.GetValue(0))
-                End While
-                OleDR.Close()
+                Try
+                    While OleDR.Read
+                        result.Add(OleDR.GetValue(0))
+                    End While
+                Finally
+                    OleDR.Close()
+                End Try
                 OLC.Dispose()
                 OleConnection.Close()
             End If
@@ -1073,7 +1082,8 @@ Public Class SQL2___old
             If (OleConnection.State = ConnectionState.Closed Or OleConnection.State = ConnectionState.Broken) Then OleConnection.Open()
             If OleConnection.State = ConnectionState.Open Then
                 Dim OLC As New OleDbCommand(query, OleConnection)
-                result = OLC.ExecuteNonQuery
+                OLC.ExecuteNonQuery()
+                result = True
                 OleConnection.Close()
                 OLC.Dispose()
             End If
@@ -1145,12 +1155,13 @@ Public Class SQL2___old
         Public Class CheckDB
 
             Public Shared Sub CheckTable(tableName As String, tableFields As ArrayList)
+                Dim DT As DataTable = Nothing
                 Try
-                    Dim DT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+                    DT = SELECT_FROM_TABLE_LIMIT_0(tableName)
                     For Each tf As TableField In tableFields
                         If Not DT.Columns.Contains(tf.fieldName) Then AlterTable(tableName, tf)
                     Next
-                Catch ex As Exception
+                Catch ex As Exception When DT Is Nothing
                     CreateTable(tableName, tableFields)
                 End Try
             End Sub
@@ -1295,7 +1306,7 @@ Public Class SQL2___old
             If query > "" AndAlso query.IndexOf(" FROM") > -1 Then
                 Dim fieldList As String = Left(query, query.IndexOf(" FROM"))
                 If fieldList > "" Then
-                    If fieldList.ToLower.IndexOf("date") > -1 Or fieldList.ToLower.IndexOf("timestamp") > -1 Then
+                    If fieldList.ToLower.IndexOf("date") > -1 Or fieldList.ToLower.IndexOf("timestamp") > -1 Or fieldList.ToLower.IndexOf("create_dt") > -1 Or fieldList.ToLower.IndexOf("mod_dt") > -1 Then
                         If result Is DBNull.Value OrElse result = 0 Then result = New Date(1899, 12, 31) Else result = Converts.JulianToDate(result)
                     End If
                 End If
@@ -1310,10 +1321,13 @@ Public Class SQL2___old
                 If dbConnection.State = ConnectionState.Open Then
                     Dim UC As New UniCommand(query, dbConnection)
                     Dim UDR As UniDataReader = UC.ExecuteReader
-                    While UDR.Read
-                        result.Add(UDR.GetValue(0))
-                    End While
-                    UDR.Close()
+                    Try
+                        While UDR.Read
+                            result.Add(UDR.GetValue(0))
+                        End While
+                    Finally
+                        UDR.Close()
+                    End Try
                     UC.Dispose()
                     CloseDbConnection(dbConnection)
                 End If
@@ -1327,7 +1341,8 @@ Public Class SQL2___old
             If dbConnection IsNot Nothing Then
                 If dbConnection.State = ConnectionState.Open Then
                     Dim UC As New UniCommand(query, dbConnection)
-                    result = UC.ExecuteNonQuery()
+                    UC.ExecuteNonQuery()
+                    result = True
                     CloseDbConnection(dbConnection)
                     UC.Dispose()
                 End If
@@ -1408,12 +1423,13 @@ Public Class SQL2___old
         Public Class CheckDB
 
             Public Shared Sub CheckTable(tableName As String, tableFields As ArrayList)
+                Dim DT As DataTable = Nothing
                 Try
-                    Dim DT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+                    DT = SELECT_FROM_TABLE_LIMIT_0(tableName)
                     For Each tf As TableField In tableFields
                         If Not DT.Columns.Contains(tf.fieldName) Then AlterTableAddColumn(tableName, tf)
                     Next
-                Catch ex As Exception
+                Catch ex As Exception When DT Is Nothing
                     CreateTable(tableName, tableFields)
                 End Try
             End Sub

@@ -258,10 +258,13 @@ Public Class SQL2_unique_connection_at_application_level
             If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
                 Dim cmd As New UniCommand(query, conn)
                 Dim dr As UniDataReader = cmd.ExecuteReader
-                While dr.Read
-                    lst.Add(dr.GetValue(0))
-                End While
-                dr.Close()
+                Try
+                    While dr.Read
+                        lst.Add(dr.GetValue(0))
+                    End While
+                Finally
+                    dr.Close()
+                End Try
                 cmd.Dispose()
             End If
         End SyncLock
@@ -278,7 +281,8 @@ Public Class SQL2_unique_connection_at_application_level
             If Not conn Is Nothing AndAlso conn.State = ConnectionState.Open Then
                 Dim cmd As New UniCommand(query, conn)
                 AddParameters(cmd, parameters)
-                result = (cmd.ExecuteNonQuery <> 0)
+                cmd.ExecuteNonQuery()
+                result = True
                 cmd.Dispose()
             End If
         End SyncLock
@@ -577,6 +581,7 @@ Public Class SQL2_unique_connection_at_application_level
             For Each fv As FieldValue In fieldValues
                 Dim columnName As String = fv.ColumnName
                 Dim columnValue As Object = fv.Value
+                If DT.Columns(columnName) Is Nothing Then Continue For
                 columnValue = Common.NotNullValue(columnValue, DT.Columns(columnName).DataType)
                 If fv.ColumnName.ToLower = guidField.ToLower Then
                     If DT.Columns(columnName).DataType Is GetType(String) Then
@@ -705,9 +710,10 @@ Public Class SQL2_unique_connection_at_application_level
 
             Public Shared Sub CheckTable(tableName As String, tableFields As ArrayList)
                 SetMySqlServerVersion()
+                Dim dt_temp As DataTable = Nothing
                 Try
                     ' IF TABLE IS NOW EXISTS AND NOT EXPECTED COLUMNS
-                    Dim dt_temp As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
+                    dt_temp = SELECT_FROM_TABLE_LIMIT_0(tableName)
                     ' Check all column names is this source table
                     For Each field As TableField In tableFields
                         If Not dt_temp.Columns.Contains(field.fieldName) Then
@@ -715,13 +721,13 @@ Public Class SQL2_unique_connection_at_application_level
                             AddField(tableName, field)
                         End If
                     Next
-                Catch ex As Exception ' table not exists yet ... create it!
+                Catch ex As Exception When dt_temp Is Nothing ' table not exists yet ... create it!
                     CreateTable(tableName, tableFields)
                 End Try
             End Sub
             Public Shared Function GetPrimaryKeys(tableName As String) As ArrayList
                 GetPrimaryKeys = New ArrayList
-                Dim sqlSHOWKEYS As String = String.Format("SHOW KEYS FROM {0}", tableName)
+                Dim sqlSHOWKEYS As String = String.Format("SHOW KEYS FROM {0} WHERE Key_name='PRIMARY'", tableName)
                 Dim dtKeys As DataTable = GetDataTable(sqlSHOWKEYS)
                 For Each dr As DataRow In dtKeys.Rows : GetPrimaryKeys.Add(dr("Column_name")) : Next
             End Function
@@ -811,7 +817,7 @@ Public Class SQL2_unique_connection_at_application_level
                 sb.AppendFormat(" {0}", GetFieldType(tf.fieldType))
                 If tf.fieldType = FieldType.timestamp Then
                     If pMySqlServerVersion.MajorVersion > 4 Then
-                        If pMySqlServerVersion.MinorVersion > 5 Then
+                        If pMySqlServerVersion.MajorVersion > 5 Or pMySqlServerVersion.MinorVersion > 5 Then
                             sb.Append(" DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP")
                         Else
                             sb.Append(" NULL DEFAULT CURRENT_TIMESTAMP ON UPDATE CURRENT_TIMESTAMP")

@@ -45,6 +45,10 @@ Public Class Sql2OldTests
         SessionStateUtility.AddHttpSessionStateToContext(HttpContext.Current, New HttpSessionStateContainer("s", New SessionStateItemCollection(), New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         HttpContext.Current.Session(SQL2___old.sessVars_dbConnectionIndex) = 1
         Assert.Equal(SQL2___old.dbTypes.SQLite, SQL2___old.GetDbType())
+        HttpContext.Current.Session(SQL2___old.sessVars_dbConnectionIndex) = 9
+        Assert.Equal(SQL2___old.dbTypes.MySQL, SQL2___old.GetDbType())
+        Assert.Equal(1L, SQL2___old.GetScalar("SELECT 1"))
+        HttpContext.Current.Session(SQL2___old.sessVars_dbConnectionIndex) = 1
         Dim conn = SQL2___old.GetDbConnection(False)
         Assert.Same(CType(read(1), SQL2___old.STRUCT_DB_Connection).Connection, conn)
         Dim err As Exception = Nothing

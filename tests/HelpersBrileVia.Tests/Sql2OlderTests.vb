@@ -71,7 +71,7 @@ Public Class Sql2OlderTests
         Assert.True(SQL2____old.DELETE_FROM_TABLE("q2_items", guid))
         Assert.True(SQL2____old.CLEAR_TABLE("q2_items"))
         Assert.Equal(0, SQL2____old.SELECT_COUNT_FROM_TABLE("q2_items", ""))
-        SQL2____old.DROP_TABLE("q2_items")
+        Assert.True(SQL2____old.DROP_TABLE("q2_items"))
         Assert.Empty(SQL2____old.GetArrayList("SHOW TABLES LIKE 'q2_items'"))
     End Sub
 
@@ -81,13 +81,16 @@ Public Class Sql2OlderTests
         SQL2____old.CheckDBTable("q3_items", New ArrayList From {
             New SqliteField.TableField("GUID", SqliteField.FieldTypes.TEXT, "", True),
             New SqliteField.TableField("name", SqliteField.FieldTypes.TEXT, ""),
-            New SqliteField.TableField("birthdate", SqliteField.FieldTypes.FLOAT, "")})
-        Assert.True(SQL2____old.SaveRow("q3_items", Values("name", "first", "birthdate", #5/6/1990 6:00:00 PM#), "GUID", "", False))
+            New SqliteField.TableField("birthdate", SqliteField.FieldTypes.FLOAT, ""),
+            New SqliteField.TableField("create_dt", SqliteField.FieldTypes.FLOAT, "")})
+        Assert.True(SQL2____old.SaveRow("q3_items", Values("name", "first", "birthdate", #5/6/1990 6:00:00 PM#, "create_dt", #1/2/2003#), "GUID", "", False))
         Dim guid As String = SQL2____old.SELECT_SCALAR_FROM_TABLE("q3_items", "GUID", "", GetType(String))
         Assert.True(SQL2____old.SaveRow("q3_items", Values("name", "O'Brien"), "GUID", guid, False))
         Assert.True(SQL2____old.SaveMultiRow("q3_items", New ArrayList From {Values("name", "b"), Values("name", "c")}, "GUID", GetType(String)))
         Assert.Equal(New ArrayList From {1L}, SQL2____old.GetArrayList("SELECT birthdate = julianday('1990-05-06 18:00:00') FROM q3_items WHERE name='O''Brien'"))
         Assert.Equal(#5/6/1990 6:00:00 PM#, SQL2____old.SELECT_ROW_FROM_TABLE("q3_items", guid)("birthdate"))
+        Assert.Equal(#1/2/2003#, SQL2____old.SELECT_ROW_FROM_TABLE("q3_items", guid)("create_dt"))
+        Assert.Equal(#1/2/2003#, SQL2____old.GetScalar("SELECT create_dt FROM q3_items WHERE name='O''Brien'"))
         Assert.Equal(#5/6/1990 6:00:00 PM#, SQL2____old.GetDataRow("SELECT * FROM q3_items WHERE GUID='" & guid & "'")("birthdate"))
         Assert.Equal(#5/6/1990 6:00:00 PM#, SQL2____old.GetScalar("SELECT birthdate FROM q3_items WHERE name='O''Brien'"))
         Assert.True(SQL2____old.SaveRow("q3_items", Values("name", "none", "birthdate", DBNull.Value), "GUID", "", False))

@@ -56,6 +56,7 @@ Public Class Sql2Tests
     <Fact>
     Public Sub D2_CreatesATableAndAddsMissingColumnsAfterAField()
         NewTable("d2_items", Fields())
+        SQL2_unique_connection_at_application_level.ExecuteCommand("CREATE INDEX d2_amount ON d2_items (amount)")
         Assert.Equal(New ArrayList From {"GUID"}, GetPrimaryKeys("d2_items"))
         SQL2_unique_connection_at_application_level.CheckDBTable("d2_items", Fields(New TableField("note", FieldType.text, "name", inAllowNull:=True)))
         Dim columns = SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE_LIMIT_0("d2_items").Columns
@@ -143,7 +144,9 @@ Public Class Sql2Tests
         Dim count As Integer
         Assert.True(SQL2_unique_connection_at_application_level.SaveMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("a", "one"), Record("b", "two")}, "GUID", GetType(String), count))
         Assert.Equal(2, count)
-        Assert.True(SQL2_unique_connection_at_application_level.UpdateMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("b", "TWO"), Record("c", "three")}, "GUID", GetType(String), count))
+        Dim three = Record("c", "three")
+        three.Add(New SQL2_unique_connection_at_application_level.FieldValue("nosuchfield", 1))
+        Assert.True(SQL2_unique_connection_at_application_level.UpdateMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("b", "TWO"), three}, "GUID", GetType(String), count))
         Assert.Equal(2, count)
         Assert.Equal(New ArrayList From {"a:one", "b:TWO", "c:three"}, SQL2_unique_connection_at_application_level.GetArrayList("SELECT CONCAT(GUID, ':', name) FROM d4_items ORDER BY GUID"))
     End Sub
