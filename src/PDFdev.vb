@@ -10,7 +10,7 @@ Public Class PDFdev
 
         ' Media box from the origin to the full page size. The rect strings below use ABCpdf
         ' order: left, bottom, right, top, measured up from the bottom-left corner.
-        Dim margins As String() = {Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight)}
+        Dim mediaBox As String() = {Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(0), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight)}
         ' With the default values this box spans 15 to 200 across and 212 to 287 upward, in
         ' millimetres.
         Dim marginsHead As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top - PDFdevConstructors.XLayout.Header.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
@@ -19,7 +19,7 @@ Public Class PDFdev
         Dim marginsNext As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageHeight - PDFdevConstructors.XLayout.Dimensions.Margin.Top)}
         Dim marginsFoot As String() = {Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Left), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.PageWidth - PDFdevConstructors.XLayout.Dimensions.Margin.Right), Converts.MilimeterToDidot(PDFdevConstructors.XLayout.Dimensions.Margin.Bottom + PDFdevConstructors.XLayout.Footer.Height)}
 
-        Dim s As String = String.Format("{0},{1},{2},{3}", margins)
+        Dim sMediaBox As String = String.Format("{0},{1},{2},{3}", mediaBox)
         Dim sHead As String = String.Format("{0} {1} {2} {3}", marginsHead)
         Dim sFoot As String = String.Format("{0} {1} {2} {3}", marginsFoot)
         Dim sContent As String = String.Format("{0} {1} {2} {3}", marginsContent)
@@ -27,26 +27,25 @@ Public Class PDFdev
 
         Dim doc As Doc = New Doc()
 
-        Dim firstPage As Integer = 0
-        Dim blankPage As Integer = 0
+        Dim id As Integer = 0
+        Dim pageCount As Integer = 0
 
-        doc.MediaBox.String = s
+        doc.MediaBox.String = sMediaBox
         doc.Rect.String = sContent
 
         ' The returned ID is the chain handle. Later overflow is continued from it.
-        firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Content.Content, True, 0, True)
+        id = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Content.Content, True, 0, True)
 
         ' Each pass adds a page and flows the rest of the HTML onto it. Without this loop only
         ' the first page of content would appear.
-        While (doc.Chainable(firstPage))
+        While (doc.Chainable(id))
             doc.Page = doc.AddPage()
             doc.Rect.String = sNext
-            firstPage = doc.AddImageToChain(firstPage)
+            id = doc.AddImageToChain(id)
         End While
 
         ' Pages are flattened only after the whole chain is laid out.
-        Dim numPages = doc.PageCount
-        For i = 1 To numPages
+        For i = 1 To doc.PageCount
 
             doc.PageNumber = i
             doc.Flatten()
@@ -55,11 +54,11 @@ Public Class PDFdev
 
         ' This keeps the count from before duplex padding, so the header, footer and watermark
         ' loops skip the added blank page.
-        blankPage = doc.PageCount
+        pageCount = doc.PageCount
         If PDFdevConstructors.XLayout.Content.AddBlankPageForDuplex Then
             ' An odd count gets one extra page, so the document ends on an even page. For
             ' example, 3 content pages become 4.
-            If (blankPage Mod 2 = 1) Then
+            If (pageCount Mod 2 = 1) Then
                 doc.Page = doc.AddPage()
             End If
         End If
@@ -69,9 +68,9 @@ Public Class PDFdev
             doc.Rect.String = sHead
             If PDFdevConstructors.XLayout.Header.ShowOnEveryPage Then
 
-                For i = 1 To blankPage
+                For i = 1 To pageCount
                     doc.PageNumber = i
-                    firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Header.Content, False, 0, True)
+                    id = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Header.Content, False, 0, True)
                 Next
 
                 For i = 1 To doc.PageCount
@@ -83,7 +82,7 @@ Public Class PDFdev
 
                 ' Without ShowOnEveryPage only page 1 gets the header.
                 doc.PageNumber = 1
-                firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Header.Content, False, 0, True)
+                id = doc.AddImageHtml(PDFdevConstructors.XLayout.CSS.Content & PDFdevConstructors.XLayout.Header.Content, False, 0, True)
                 doc.Flatten()
 
             End If
@@ -92,9 +91,9 @@ Public Class PDFdev
         If PDFdevConstructors.XLayout.Footer.Show Then
             doc.Rect.String = sFoot
             If PDFdevConstructors.XLayout.Footer.ShowOnEveryPage Then
-                For i = 1 To blankPage
+                For i = 1 To pageCount
                     doc.PageNumber = i
-                    firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)
+                    id = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)
                 Next
                 For i = 1 To doc.PageCount
                     doc.PageNumber = i
@@ -102,7 +101,7 @@ Public Class PDFdev
                 Next
             Else
                 doc.PageNumber = 1
-                firstPage = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)
+                id = doc.AddImageHtml(PDFdevConstructors.XLayout.Footer.Content, False, 0, True)
                 doc.Flatten()
             End If
         End If
@@ -115,12 +114,12 @@ Public Class PDFdev
             doc.TextStyle.Bold = True
             doc.TextStyle.Size = 52
             doc.Font = doc.AddFont("Verdana")
-            doc.Rect.String = s
+            doc.Rect.String = sMediaBox
             ' The rotation and move act on the full-page rect set just above, so the order of
             ' these lines matters.
             doc.Transform.Rotate(-30, 0, 0)
             doc.Rect.Move(-200, -280)
-            For i = 1 To blankPage
+            For i = 1 To pageCount
                 doc.PageNumber = i
                 doc.AddText(PDFdevConstructors.XLayout.Watermark.Content)
             Next
