@@ -147,7 +147,6 @@ Public Class SQL2___old
         End Try
 
         Dim xpath As String = String.Format("/{0}/db_connections", rootNodeName)
-        Dim xpath2 As String = String.Format("{0}/db_connection", xpath)
 
         XML.MakeXPath(XD, XD, xpath, "")
         Dim node = XD.SelectSingleNode(xpath)
