@@ -1,7 +1,7 @@
 Imports UglyToad.PdfPig
 Imports UglyToad.PdfPig.Content
 
-''' <summary>PDFdev and PDF__TODO through the ABCpdf stand-in, read back with PdfPig (jobs P1 to P4).</summary>
+''' <summary>PDFdev and PDF__TODO through the ABCpdf stand-in, read back with PdfPig.</summary>
 Public Class PdfTests
     Implements IDisposable
 
@@ -41,7 +41,7 @@ Public Class PdfTests
     End Function
 
     <Fact>
-    Public Sub P1_PrintPDF_FlowsTheHtmlOverA4Pages()
+    Public Sub PrintPDF_FlowsTheHtmlOverA4Pages()
         Dim pages = ReadPages(PDFdev.PrintPDF(Nothing))
         Assert.Equal(3, pages.Count)
         Assert.All(pages, Sub(p) Assert.Equal({595.0, 842.0}, {p.Width, p.Height}))
@@ -51,7 +51,7 @@ Public Class PdfTests
     End Sub
 
     <Fact>
-    Public Sub P1_HeaderContentAndFooterEachInTheirOwnBox()
+    Public Sub HeaderContentAndFooterEachInTheirOwnBox()
         Dim pages = ReadPages(PDFdev.PrintPDF(Nothing))
         ' Points: top margin 814, header bottom 601, footer top 85, bottom margin 28.
         Assert.InRange(Ys(pages(0), "HEADER").Single(), 601, 814)
@@ -63,7 +63,7 @@ Public Class PdfTests
     End Sub
 
     <Fact>
-    Public Sub P1_HeaderAndFooterOnPageOneEveryPageOrNowhere()
+    Public Sub HeaderAndFooterOnPageOneEveryPageOrNowhere()
         Assert.Equal({1, 0, 0}, Count(ReadPages(PDFdev.PrintPDF(Nothing)), "FOOTER"))
         PDFdevConstructors.XLayout.Content.AddBlankPageForDuplex = True
         PDFdevConstructors.XLayout.Header.ShowOnEveryPage = True
@@ -79,7 +79,7 @@ Public Class PdfTests
     End Sub
 
     <Fact>
-    Public Sub P1_WatermarkOnEachContentPageAndDuplexPaddingToAnEvenCount()
+    Public Sub WatermarkOnEachContentPageAndDuplexPaddingToAnEvenCount()
         PDFdevConstructors.XLayout.Watermark.Show = True
         PDFdevConstructors.XLayout.Watermark.Content = "DRAFT"
         PDFdevConstructors.XLayout.Content.AddBlankPageForDuplex = True
@@ -96,7 +96,7 @@ Public Class PdfTests
     End Function
 
     <Fact>
-    Public Sub P2_CollectivePDFs_AllPagesInListOrder()
+    Public Sub CollectivePDFs_AllPagesInListOrder()
         PDFdevConstructors.XLayout.Content.Content = LongBody.Substring(0, 2400)
         Dim two As Byte() = PDFdev.PrintPDF(Nothing)
         Dim pages = ReadPages(PDFdev.CollectivePDFs(New ArrayList From {OnePdf("FIRST"), two, OnePdf("LAST")}))
@@ -114,7 +114,7 @@ Public Class PdfTests
     End Function
 
     <Fact>
-    Public Sub P3_PDF__TODO_PrintPDF()
+    Public Sub PDF__TODO_PrintPDF()
         Dim pages = ReadPages(TodoPdf())
         Assert.Equal(3, pages.Count)
         Assert.Equal({595.0, 842.0}, {pages(0).Width, pages(0).Height})
@@ -125,7 +125,7 @@ Public Class PdfTests
     End Sub
 
     <Fact>
-    Public Sub P4_PDF__TODO_CollectivePDFs()
+    Public Sub PDF__TODO_CollectivePDFs()
         Dim pages = ReadPages(PDF__TODO.CollectivePDFs(New ArrayList From {OnePdf("FIRST"), TodoPdf()}))
         Assert.Equal(4, pages.Count)
         Assert.Contains("FIRST", pages(0).Text)

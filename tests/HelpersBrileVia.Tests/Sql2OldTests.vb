@@ -3,7 +3,7 @@ Imports System.Web.SessionState
 Imports MySqlField = HelpersBrileVia.SQL2___old.MySQL.CheckDB
 Imports SqliteField = HelpersBrileVia.SQL2___old.SQLite.CheckDB
 
-''' <summary>SQL2___old with its connections from an XML file (jobs O1 to O4).</summary>
+''' <summary>SQL2___old with its connections from an XML file.</summary>
 Public Class Sql2OldTests
 
     Private Shared Function MySqlConnection(Optional password As String = Nothing) As SQL2___old.STRUCT_DB_Connection
@@ -30,7 +30,7 @@ Public Class Sql2OldTests
     End Function
 
     <Fact>
-    Public Sub O1_ConnectionsSavedToXmlAndReadBackAndTheSessionIndexChoosesOne()
+    Public Sub ConnectionsSavedToXmlAndReadBackAndTheSessionIndexChoosesOne()
         Dim file As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")
         Dim saved As New ArrayList From {MySqlConnection(), SqliteConnection(1),
             New SQL2___old.STRUCT_DB_Connection(2, "office", SQL2_unique_connection_at_application_level.dbTypes.OleDB, SQL2___old.BuildConnectionString_OLEDB("office.mdb")),
@@ -58,19 +58,19 @@ Public Class Sql2OldTests
     End Sub
 
     <Fact>
-    Public Sub O1_NotAccessibleWithAWrongPassword()
+    Public Sub NotAccessibleWithAWrongPassword()
         Use(MySqlConnection("wrong-password"))
         Assert.False(SQL2___old.DbIsAccessible())
     End Sub
 
     <Fact>
-    Public Sub O1_RequestsAtOnceTakeTheConnectionInTurn()
+    Public Sub RequestsAtOnceTakeTheConnectionInTurn()
         Use(MySqlConnection())
         WebApp.AtOnce(4, Sub() Assert.Equal(1L, SQL2___old.GetScalar("SELECT 1")))
     End Sub
 
     <Fact>
-    Public Sub O2_CreateADODatabaseMakesTheFileOnce()
+    Public Sub CreateADODatabaseMakesTheFileOnce()
         Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".mdb")
         Dim err As String = ""
         Assert.True(SQL2___old.CreateADODatabase(path, err))
@@ -89,7 +89,7 @@ Public Class Sql2OldTests
     End Sub
 
     <Fact>
-    Public Sub O3_OnMySql_TablesRowsReadsAndDeletes()
+    Public Sub OnMySql_TablesRowsReadsAndDeletes()
         MySqlTable("o3_items")
         SQL2___old.CheckDBTable("o3_items", New ArrayList From {New MySqlField.TableField("data", MySqlField.FieldTypes.largeblob, "name", inAllowNull:=True)})
         Assert.Equal(2, SQL2___old.SELECT_FROM_TABLE_LIMIT_0("o3_items").Columns.IndexOf("data"))
@@ -117,7 +117,7 @@ Public Class Sql2OldTests
     End Sub
 
     <Fact>
-    Public Sub O3_AnUpdateStoresItsOwnTimeInATimestampField()
+    Public Sub AnUpdateStoresItsOwnTimeInATimestampField()
         MySqlTable("o3_stamp")
         SQL2___old.SaveRow("o3_stamp", Values("GUID", "a", "name", "a"), "GUID", "a", False)
         SQL2___old.SaveRow("o3_stamp", Values("name", "b", "robotimestamp", #1/1/2000#), "GUID", "a", False)
@@ -125,7 +125,7 @@ Public Class Sql2OldTests
     End Sub
 
     <Fact>
-    Public Sub O3_DeleteClearAndDropWriteALogRowThroughSQL2()
+    Public Sub DeleteClearAndDropWriteALogRowThroughSQL2()
         MySqlTable("o3_logged")
         HttpContext.Current.Application(SQL2_unique_connection_at_application_level.ApplicationVariables.ConnectionString) = WebApp.MySqlConnectionString()
         SQL2___old.ExecuteCommand("DROP TABLE IF EXISTS o3_logs")
@@ -144,7 +144,7 @@ Public Class Sql2OldTests
     End Sub
 
     <Fact>
-    Public Sub O4_OnSqlite_DatesAreJulianNumbersAndComeBackAsDates()
+    Public Sub OnSqlite_DatesAreJulianNumbersAndComeBackAsDates()
         Use(SqliteConnection(0))
         SQL2___old.CheckDBTable("o4_items", New ArrayList From {
             New SqliteField.TableField("GUID", SqliteField.FieldTypes.TEXT, "", True),

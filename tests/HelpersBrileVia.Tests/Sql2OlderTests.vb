@@ -2,7 +2,7 @@ Imports Devart.Data.Universal
 Imports MySqlField = HelpersBrileVia.SQL2____old.MySQL.CheckDB
 Imports SqliteField = HelpersBrileVia.SQL2____old.SQLite.CheckDB
 
-''' <summary>SQL2____old with one connection per type in Application variables (jobs Q1 to Q3).</summary>
+''' <summary>SQL2____old with one connection per type in Application variables.</summary>
 Public Class Sql2OlderTests
 
     Private Shared Function UseMySql(allowClose As Boolean, Optional password As String = Nothing) As UniConnection
@@ -18,7 +18,7 @@ Public Class Sql2OlderTests
     End Function
 
     <Fact>
-    Public Sub Q1_TheAppsTypeAndConnectionAndWhetherToCloseIt()
+    Public Sub TheAppsTypeAndConnectionAndWhetherToCloseIt()
         Dim conn = UseMySql(True)
         Assert.True(SQL2____old.DbIsAccessible())
         Assert.Equal(1L, SQL2____old.GetScalar("SELECT 1"))
@@ -34,7 +34,7 @@ Public Class Sql2OlderTests
     End Sub
 
     <Fact>
-    Public Sub Q1_RequestsAtOnceTakeTheConnectionInTurn()
+    Public Sub RequestsAtOnceTakeTheConnectionInTurn()
         UseMySql(True)
         WebApp.AtOnce(4, Sub() Assert.Equal(1L, SQL2____old.GetScalar("SELECT 1")))
     End Sub
@@ -46,7 +46,7 @@ Public Class Sql2OlderTests
     End Sub
 
     <Fact>
-    Public Sub Q2_OnMySql_TablesRowsReadsAndDeletes()
+    Public Sub OnMySql_TablesRowsReadsAndDeletes()
         UseMySql(False)
         SQL2____old.ExecuteCommand("DROP TABLE IF EXISTS q2_items")
         SQL2____old.CheckDBTable("q2_items", New ArrayList From {
@@ -76,7 +76,7 @@ Public Class Sql2OlderTests
     End Sub
 
     <Fact>
-    Public Sub Q3_OnSqlite_DatesAreJulianNumbersAndComeBackAsDates()
+    Public Sub OnSqlite_DatesAreJulianNumbersAndComeBackAsDates()
         UseSqlite()
         SQL2____old.CheckDBTable("q3_items", New ArrayList From {
             New SqliteField.TableField("GUID", SqliteField.FieldTypes.TEXT, "", True),

@@ -1,6 +1,6 @@
 Imports HelpersBrileVia.SQL2_unique_connection_at_application_level.MySQL.CheckDB
 
-''' <summary>SQL2_unique_connection_at_application_level on MariaDB (jobs D1 to D6).</summary>
+''' <summary>SQL2_unique_connection_at_application_level on MariaDB.</summary>
 Public Class Sql2Tests
 
     Private Shared Function Fields(ParamArray extra() As TableField) As ArrayList
@@ -27,7 +27,7 @@ Public Class Sql2Tests
     End Function
 
     <Fact>
-    Public Sub D1_ConnectionOpensOnceAndIsKeptInTheApplication()
+    Public Sub ConnectionOpensOnceAndIsKeptInTheApplication()
         Dim app = WebApp.Start()
         app(SQL2_unique_connection_at_application_level.ApplicationVariables.ConnectionString) = WebApp.MySqlConnectionString()
         Assert.True(SQL2_unique_connection_at_application_level.DbIsAccessible())
@@ -37,7 +37,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D1_NotAccessibleWithAWrongPasswordOrNoString()
+    Public Sub NotAccessibleWithAWrongPasswordOrNoString()
         WebApp.Start()(SQL2_unique_connection_at_application_level.ApplicationVariables.ConnectionString) = WebApp.MySqlConnectionString("wrong-password")
         Assert.False(SQL2_unique_connection_at_application_level.DbIsAccessible())
         WebApp.Start()
@@ -45,7 +45,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D1_RequestsAtOnceTakeTheConnectionInTurn()
+    Public Sub RequestsAtOnceTakeTheConnectionInTurn()
         ThreeRows("d1_shared")
         WebApp.AtOnce(4, Sub()
                              Assert.Equal(3, SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d1_shared", "", "").Rows.Count)
@@ -54,7 +54,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D2_CreatesATableAndAddsMissingColumnsAfterAField()
+    Public Sub CreatesATableAndAddsMissingColumnsAfterAField()
         NewTable("d2_items", Fields())
         SQL2_unique_connection_at_application_level.ExecuteCommand("CREATE INDEX d2_amount ON d2_items (amount)")
         Assert.Equal(New ArrayList From {"GUID"}, GetPrimaryKeys("d2_items"))
@@ -72,7 +72,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D2_OneAutoIncrementKeyField()
+    Public Sub OneAutoIncrementKeyField()
         NewAutoIncrementTable("d2_auto")
         Assert.Equal(New ArrayList From {"id"}, GetPrimaryKeys("d2_auto"))
         SQL2_unique_connection_at_application_level.ExecuteCommand("INSERT INTO d2_auto (name) VALUES ('a'), ('b')")
@@ -80,7 +80,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D3_SaveRowInsertsThenUpdatesTheRowOfThatGuid()
+    Public Sub SaveRowInsertsThenUpdatesTheRowOfThatGuid()
         NewTable("d3_items", Fields())
         Assert.True(SQL2_unique_connection_at_application_level.SaveRow("d3_items", Values("name", "first", "amount", 5), "GUID", "", False))
         Dim row = SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d3_items", "name='first'", True)
@@ -95,7 +95,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D3_AnUpdateSetsChangeddateAndRobotimestampAndKeepsCreateddate()
+    Public Sub AnUpdateSetsChangeddateAndRobotimestampAndKeepsCreateddate()
         NewTable("d3_dates", Fields())
         SQL2_unique_connection_at_application_level.SaveRow("d3_dates", Values("GUID", "g1", "name", "a"), "GUID", "g1", False)
         SQL2_unique_connection_at_application_level.ExecuteCommand("UPDATE d3_dates SET createddate='2000-01-01', changeddate='2000-01-01', robotimestamp='2000-01-01'")
@@ -107,7 +107,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D3_ATakenGuidGetsANewOneAndForceInsertAddsARow()
+    Public Sub ATakenGuidGetsANewOneAndForceInsertAddsARow()
         NewTable("d3_force", Fields())
         Dim first As New List(Of SQL2_unique_connection_at_application_level.FieldValue) From {New SQL2_unique_connection_at_application_level.FieldValue("GUID", "taken"), New SQL2_unique_connection_at_application_level.FieldValue("name", "a")}
         SQL2_unique_connection_at_application_level.SaveRow("d3_force", first, "GUID", "taken", False)
@@ -125,7 +125,7 @@ Public Class Sql2Tests
     End Class
 
     <Fact>
-    Public Sub D3_SaveRowOfAnObjectsProperties()
+    Public Sub SaveRowOfAnObjectsProperties()
         NewTable("d3_object", Fields())
         Assert.True(SQL2_unique_connection_at_application_level.SaveRow(Of Item)("d3_object", New Item With {.GUID = "", .name = "thing", .amount = 7}, "GUID", "", False))
         Dim row = SQL2_unique_connection_at_application_level.GetDataRow("SELECT * FROM d3_object")
@@ -139,7 +139,7 @@ Public Class Sql2Tests
     End Function
 
     <Fact>
-    Public Sub D4_SaveMultiRowsInsertsAndUpdateMultiRowsUpdatesOrInserts()
+    Public Sub SaveMultiRowsInsertsAndUpdateMultiRowsUpdatesOrInserts()
         NewTable("d4_items", Fields())
         Dim count As Integer
         Assert.True(SQL2_unique_connection_at_application_level.SaveMultiRows("d4_items", New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue)) From {Record("a", "one"), Record("b", "two")}, "GUID", GetType(String), count))
@@ -152,7 +152,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D4_SaveMultiRowsNumbersAnAutoIncrementKey()
+    Public Sub SaveMultiRowsNumbersAnAutoIncrementKey()
         NewAutoIncrementTable("d4_auto")
         Dim records As New List(Of List(Of SQL2_unique_connection_at_application_level.FieldValue))
         For Each name In {"a", "b"}
@@ -173,7 +173,7 @@ Public Class Sql2Tests
     End Function
 
     <Fact>
-    Public Sub D5_EverySelectOverloadWithItsConditionOrderAndLimit()
+    Public Sub EverySelectOverloadWithItsConditionOrderAndLimit()
         ThreeRows("d5_items")
         Dim after1 As New ArrayList From {"amount>1"}
         Assert.Equal("O'Brien,third", Names(SQL2_unique_connection_at_application_level.SELECT_FROM_TABLE("d5_items", "amount>1", "")))
@@ -196,7 +196,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D5_NullsComeBackAsEmptyValues()
+    Public Sub NullsComeBackAsEmptyValues()
         ThreeRows("d5_nulls")
         Dim row = SQL2_unique_connection_at_application_level.GetDataRow("SELECT * FROM d5_nulls WHERE GUID='a'")
         Assert.Equal(0.0, row("price"))
@@ -206,7 +206,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D5_D6_AValueWithAQuoteGoesThroughAParameter()
+    Public Sub AValueWithAQuoteGoesThroughAParameter()
         ThreeRows("d5_quote")
         Assert.Equal("b", SQL2_unique_connection_at_application_level.SELECT_ROW_FROM_TABLE("d5_quote", "O'Brien", "name")("GUID"))
         Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d5_quote", "O'Brien", "name"))
@@ -214,7 +214,7 @@ Public Class Sql2Tests
     End Sub
 
     <Fact>
-    Public Sub D6_DeleteClearAndDrop()
+    Public Sub DeleteClearAndDrop()
         ThreeRows("d6_items")
         Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d6_items", "a"))
         Assert.True(SQL2_unique_connection_at_application_level.DELETE_FROM_TABLE("d6_items", New ArrayList From {"b"}))
