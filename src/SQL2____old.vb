@@ -39,7 +39,7 @@ Public Class SQL2____old
 			If SQL2____old.GetDbType = SQL2____old.dbTypes.SQLite Then
 				If colName.IndexOf("timestamp") > -1 Or colName.IndexOf("date") > -1 Or colName = "create_dt" Or colName = "mod_dt" Then
 					If inValue Is DBNull.Value Then
-						inValue = CType(#12/31/1899#, Date)
+						inValue = #12/31/1899#
 					ElseIf TypeOf inValue Is Date Then
 						inValue = Converts.DateToJulian(CType(inValue, Date))
 					End If
@@ -67,8 +67,7 @@ Public Class SQL2____old
 
 	Private Shared Function AllowCloseDbConnection() As Boolean
 		Dim APP As HttpApplicationState = HttpContext.Current.Application
-		Dim allowCloseDbConnection_ As Boolean = CType(APP.Item(appVars_allowCloseDbConnection), Boolean)
-		Return allowCloseDbConnection_
+		Return CType(APP.Item(appVars_allowCloseDbConnection), Boolean)
 	End Function
 
 	Private Shared Function TranslateQueryForOleDB(ByVal query As String) As String
@@ -160,8 +159,7 @@ Public Class SQL2____old
 
 	Public Shared Function SELECT_EMPTY_ROW_FROM_TABLE(ByVal tableName As String) As DataRow
 		Dim DT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
-		Dim DR As DataRow = DT.NewRow
-		Return DR
+		Return DT.NewRow
 	End Function
 
 	Public Shared Function SELECT_ROW_FROM_TABLE(ByVal tableName As String, ByVal conditions As String, ByVal useOnlyConditions As Boolean) As DataRow
@@ -888,7 +886,7 @@ Public Class SQL2____old
 			Private Shared Sub AddField(ByVal tableName As String, ByVal tF As TableField)
 				Dim sql As New StringBuilder
 				sql.AppendFormat("ALTER TABLE `{0}`", tableName)
-				sql.AppendFormat(" ADD {0}", SetField(tF).TrimEnd(CType(",", Char)))
+				sql.AppendFormat(" ADD {0}", SetField(tF).TrimEnd(","c))
 				If tF.addAfterField > "" Then
 					sql.AppendFormat(" AFTER `{0}`", tF.addAfterField)
 				End If
@@ -1255,7 +1253,7 @@ Public Class SQL2____old
 				If field > "" Then
 					If (field.ToLower.IndexOf("date") > -1) Or (field.ToLower.IndexOf("timestamp") > -1) Or (field.ToLower.IndexOf("create_dt") > -1) Or (field.ToLower.IndexOf("mod_dt") > -1) Then
 						If objectReturn Is DBNull.Value OrElse objectReturn = 0 Then
-							objectReturn = CType(#12/31/1899#, Date)
+							objectReturn = #12/31/1899#
 						Else
 							objectReturn = Converts.JulianToDate(CType(objectReturn, Double))
 						End If

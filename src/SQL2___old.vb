@@ -307,8 +307,7 @@ Public Class SQL2___old
 
     Public Shared Function SELECT_EMPTY_ROW_FROM_TABLE(tableName As String) As DataRow
         Dim DT As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
-        Dim Row = DT.NewRow()
-        Return Row
+        Return DT.NewRow()
     End Function
 
     Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, conditions As String, useOnlyConditions As Boolean) As DataRow

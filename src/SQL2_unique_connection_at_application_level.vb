@@ -94,21 +94,18 @@ Public Class SQL2_unique_connection_at_application_level
     End Function
     ' SELECT
     Public Shared Function SELECT_FROM_TABLE(tableName As String, Optional condition As String = "", Optional limit As String = "") As DataTable
-        Dim dt As DataTable = GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, condition, limit))
-        Return dt
+        Return GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, condition, limit))
     End Function
     Public Shared Function SELECT_FROM_TABLE(tableName As String, Optional conditionArray As ArrayList = Nothing, Optional limit As String = "") As DataTable
         Dim condition As String = ""
         If Not conditionArray Is Nothing Then
             If conditionArray.Count > 0 Then condition = Common.ArrayToString(conditionArray, " AND ")
         End If
-        Dim dt As DataTable = GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, condition, limit))
-        Return dt
+        Return GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, condition, limit))
     End Function
     Public Shared Function SELECT_FROM_TABLE(tableName As String, columns As String,
                                              orderByColumn As String, orderBy As OrderBY, Optional condition As String = "", Optional limit As Integer = 0) As DataTable
-        Dim dt As DataTable = GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, limit))
-        Return dt
+        Return GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, limit))
     End Function
     Public Shared Function SELECT_FROM_TABLE(tableName As String, columns As String, orderByColumn As String, orderBy As OrderBY,
                                              Optional conditionArray As ArrayList = Nothing, Optional limit As Integer = 0) As DataTable
@@ -116,32 +113,27 @@ Public Class SQL2_unique_connection_at_application_level
         If Not conditionArray Is Nothing Then
             If conditionArray.Count > 0 Then condition = Common.ArrayToString(conditionArray, " AND ")
         End If
-        Dim dt As DataTable = GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, limit))
-        Return dt
+        Return GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, limit))
     End Function
     Public Shared Function SELECT_FROM_TABLE(tableName As String, columns As String, orderByColumn As String, orderBy As OrderBY,
                                              condition As String, limitIndex As Integer, limitLength As Integer) As DataTable
-        Dim dt As DataTable = GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, String.Format("{0},{1}", limitIndex, limitLength)))
-        Return dt
+        Return GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, String.Format("{0},{1}", limitIndex, limitLength)))
     End Function
     Public Shared Function SELECT_FROM_TABLE(tableName As String, columns As String, orderByColumn As String, orderBy As OrderBY, conditionArray As ArrayList, limitIndex As Integer, limitLength As Integer) As DataTable
         Dim condition As String = ""
         If Not conditionArray Is Nothing Then
             If conditionArray.Count > 0 Then condition = Common.ArrayToString(conditionArray, " AND ")
         End If
-        Dim dt As DataTable = GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, String.Format("{0},{1}", limitIndex, limitLength)))
-        Return dt
+        Return GetDataTable(QUERY_SELECT_FROM_TABLE(tableName, columns, orderByColumn, orderBy, condition, String.Format("{0},{1}", limitIndex, limitLength)))
     End Function
     Public Shared Function SELECT_FROM_TABLE_LIMIT_0(tableName As String) As DataTable
         ' to get the column names
-        Dim dt As DataTable = GetDataTable(String.Format("SELECT * FROM {0} LIMIT 0", tableName))
-        Return dt
+        Return GetDataTable(String.Format("SELECT * FROM {0} LIMIT 0", tableName))
     End Function
     Public Shared Function SELECT_EMPTY_ROW_FROM_TABLE(tableName As String) As DataRow
         ' to get not initialized row with right fields
         Dim dt As DataTable = SELECT_FROM_TABLE_LIMIT_0(tableName)
-        Dim Dr As DataRow = dt.NewRow
-        Return Dr
+        Return dt.NewRow
     End Function
     Public Shared Function SELECT_ROW_FROM_TABLE(tableName As String, conditions As String, useOnlyConditions As Boolean) As DataRow
         Dim Dr As DataRow = Nothing
@@ -164,8 +156,7 @@ Public Class SQL2_unique_connection_at_application_level
         Dim query As New StringBuilder
         query.AppendFormat("SELECT COUNT(*) FROM {0}", tableName)
         If condition > "" Then query.AppendFormat(" WHERE {0}", condition)
-        Dim r As Integer = Common.NotNullValue(GetScalar(query), GetType(Integer))
-        Return r
+        Return Common.NotNullValue(GetScalar(query), GetType(Integer))
     End Function
 
     Public Shared Function SELECT_SCALAR_FROM_TABLE(tableName As String, fieldName As String, condition As String, fieldType As Type) As Object
